@@ -198,6 +198,10 @@ Namespace FendaLin.Basic
     Public Function GetVTName(ByVal VT As Integer) As String Implements ICOMCallback.GetVTName
       Return comcallback_.GetVTName(VT)
     End Function
+
+    Public Function IsComType(ByVal Name As String) As Boolean Implements ICOMCallback.IsComType
+      Return comcallback_.IsComType(Name)
+    End Function
   End Class
 
     '================================================================================
@@ -308,7 +312,7 @@ Namespace FendaLin.Basic
     End Function
 
     private factoryimpl_ as NetFactoryImpl = Nothing
-    private callback_ as ComCallback = Nothing
+    Friend callback_ as ComCallback = Nothing
   End Class
 
 End Namespace

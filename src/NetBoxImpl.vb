@@ -565,7 +565,7 @@ Public Class NetBoxImpl
         ' throwing; an event that is found but not allowed by the factory throws. The value must
         ' not be Nothing.
         Dim vtype = value_.GetType()
-        Dim bindingFlags = BindingFlags.IgnoreCase Or BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.FlattenHierarchy
+        Dim bindingFlags = Reflection.BindingFlags.IgnoreCase Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.FlattenHierarchy
         Dim eventInfo = vtype.GetEvent(EventName, bindingFlags)
         If eventInfo IsNot Nothing AndAlso Not factoryimpl_.IsMemberAllowed(vtype, eventInfo) Then
             Throw New Exception("Event not allowed")
@@ -584,8 +584,8 @@ Public Class NetBoxImpl
         Next
     End Sub
 
-    Public Function CallMain(ByVal DllName As INetDllName) As String
-        Return _DynamicDllManager.CallMain(DllName, CType(value_, System.Reflection.Assembly))
+    Public Function CallMain(ByVal DllName As INetDllName, ByVal Command As String) As String
+        Return _DynamicDllManager.CallMain(DllName, Command, CType(value_, System.Reflection.Assembly))
     End Function
 
     Public Sub ThrowException()
@@ -716,7 +716,7 @@ Public Class NetBoxImpl
         Dim ret As String = Nothing
         Dim dyna = TryCast(value_, IDynamicMetaObjectProvider)
         If dyna IsNot Nothing Then
-            Dim expr As Expression = Expression.Parameter(GetType(Integer))
+            Dim expr As Linq.Expressions.Expression = Linq.Expressions.Expression.Parameter(GetType(Integer))
             Dim metaobj = dyna.GetMetaObject(expr)
             ret = String.Join(vbCrLf, metaobj.GetDynamicMemberNames())
             If Not String.IsNullOrEmpty(ret) Then ret += vbCrLf

@@ -1844,11 +1844,7 @@ Public Class NetContextImpl
         list.Add(GetType(System.Linq.Enumerable).Assembly)
         list.Add(GetType(System.Xml.XmlAttribute).Assembly)
         If UseWPF Then
-            list.Add(GetType(System.Windows.Point).Assembly)
-            list.Add(GetType(System.Windows.Window).Assembly)
-            list.Add(GetType(System.Windows.Input.CommandBinding).Assembly)
-            list.Add(GetType(System.Xaml.XamlException).Assembly)
-            list.Add(GetType(System.Windows.Forms.Integration.ElementHost).Assembly)
+            AddWPFAssemblies(list)
         End If
 
         For Each assemb As Reflection.Assembly In list
@@ -1861,6 +1857,18 @@ Public Class NetContextImpl
         Next
 
         Me.syscount_ = Me.references_(0).Count
+    End Sub
+
+    ''' <summary>
+    ''' Kept apart from AddSystemAssemblies: a runtime without WPF can't load a method that names
+    ''' its types.
+    ''' </summary>
+    Private Sub AddWPFAssemblies(ByVal list As List(Of Reflection.Assembly))
+        list.Add(GetType(System.Windows.Point).Assembly)
+        list.Add(GetType(System.Windows.Window).Assembly)
+        list.Add(GetType(System.Windows.Input.CommandBinding).Assembly)
+        list.Add(GetType(System.Xaml.XamlException).Assembly)
+        list.Add(GetType(System.Windows.Forms.Integration.ElementHost).Assembly)
     End Sub
 
     ''' <summary>

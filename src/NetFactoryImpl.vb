@@ -98,7 +98,7 @@ Public Class NetFactoryImpl
                         End If
                     End If
                     ' Flag bit &H8000000 prefixes the aliased name with "@".
-                    rf = CStr(IIf((flags And &H8000000) = 0, "", "@") & importdefs.UseAlias(tn))
+                    rf = CStr(IIf((flags And &H8000000) = 0, "", "@") & importdefs.UseAlias(callbackimpl_.callback_, tn))
                 End If
             Else
                 ' Generic full names look like "Ns.List`1[[...]]". j is the position of the
@@ -137,7 +137,7 @@ Public Class NetFactoryImpl
                 If Not usevbalias Then
                     rf = tn
                 Else
-                    rf = importdefs.UseAlias(tn)
+                    rf = importdefs.UseAlias(callbackimpl_.callback_, tn)
                 End If
             End If
         End If

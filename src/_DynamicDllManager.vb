@@ -301,7 +301,7 @@ Friend Module _DynamicDllManager
         Return Nothing
     End Function
 
-    Friend Sub InitializeDll(ByVal DllName As INetDllName, ByVal assemb As System.Reflection.Assembly, ByVal comcallback As ICOMCallback)
+    Friend Sub InitializeDll(ByVal DllName As INetDllName, ByVal assemb As System.Reflection.Assembly, ByVal comcallback As ComCallbackImpl)
         CallDll(DllName, assemb, "__zInitialize", New Object() {DllName.CodeId(), comcallback})
     End Sub
 

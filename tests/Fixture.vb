@@ -1,0 +1,29 @@
+Imports System.IO
+Imports FendaLin.Basic
+Imports Host
+
+''' <summary>
+''' A bridge started as the host starts it: NetFactory with the host stand-in's callback, and a
+''' context with the system assemblies.
+''' </summary>
+Public Class Bridge
+    Public ReadOnly Output As New StringWriter
+    Public ReadOnly Callback As New HostCallback(Output)
+    Public ReadOnly Factory As NetFactory
+    Public ReadOnly Context As NetContextImpl
+
+    Public Sub New()
+        Factory = New NetFactory(Callback)
+        Callback.NetUtil = Factory.NetUtil
+        Context = Factory.FactoryImpl.CreateNetContextImpl("Test")
+        Context.AddSystemAssemblies(False)
+    End Sub
+
+    ''' <summary>Resolves a script name that must match exactly one type.</summary>
+    Public Function Resolve(ByVal name As String) As NetTypeImpl
+        Dim matches As Integer
+        Dim typeimpl As NetTypeImpl = Context.ResolveNetTypeImpl(name, matches)
+        Xunit.Assert.Equal(1, matches)
+        Return typeimpl
+    End Function
+End Class
