@@ -2,6 +2,9 @@ Imports System.IO
 Imports FendaLin.Basic
 Imports Host
 
+' The host drives the bridge from one thread; its caches take no locks.
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' A bridge started as the host starts it: NetFactory with the host stand-in's callback, and a
 ''' context with the system assemblies.
