@@ -235,7 +235,7 @@ Namespace FendaLin.Basic
       ' Args is ByRef because the callee may replace the boxes. The wrapped array is converted
       ' back so that those changes reach the caller.
       Args = NetBox.Impls(NLargs)
-      return factoryimpl_.CreateBoxImpl(NLret)
+      return NetBox.Impl(NLret)
     End Function
 
     Public Function FindNetTypeImpl(ByVal LookupName as String) as NetTypeImpl
