@@ -37,9 +37,13 @@ Namespace Host
             proxytypes_(lookupname) = NetType.Wrap(typeimpl)
         End Sub
 
-        ''' <summary>A script procedure, called through the pointer it is registered under.</summary>
+        ''' <summary>
+        ''' A script procedure, called through the pointer it is registered under: the IDispatch of
+        ''' its ScriptProcedure object, which the bridge gets again from the object the script hands on.
+        ''' The host keeps that reference.
+        ''' </summary>
         Public Function RegisterProcedure(ByVal procedure As Func(Of Object(), Object)) As IntPtr
-            Dim pointer As New IntPtr(procedures_.Count + 1)
+            Dim pointer As IntPtr = Marshal.GetIDispatchForObject(New ScriptProcedure(procedure))
             procedures_.Add(pointer, procedure)
             Return pointer
         End Function
@@ -149,6 +153,19 @@ Namespace Host
         Public Function IsComType(ByVal Name As String) As Boolean Implements ICOMCallback.IsComType
             Return comtypes_.Contains(Name)
         End Function
+    End Class
+
+    ''' <summary>
+    ''' A script procedure as the script hands it to .NET: a COM object of the host (Mono gives an
+    ''' IDispatch only for public COM-visible classes).
+    ''' </summary>
+    <ComVisible(True)>
+    Public Class ScriptProcedure
+        Public ReadOnly Procedure As Func(Of Object(), Object)
+
+        Public Sub New(ByVal procedure As Func(Of Object(), Object))
+            Me.Procedure = procedure
+        End Sub
     End Class
 
     ''' <summary>The names of one compiled VB.NET macro project, as the host keeps them.</summary>
