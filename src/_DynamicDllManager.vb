@@ -386,6 +386,8 @@ Friend Module _DynamicDllManager
     End Function
 
     Friend Function TranslateException(ByVal DllName As INetDllName, ByVal sf As System.Diagnostics.StackFrame, ByVal excep As System.Exception) As String
+        ' Mono gives its runtime wrapper frames no method; like other assemblies' frames, skipped.
+        If sf.GetMethod() Is Nothing Then Return Nothing
         Dim assemb As System.Reflection.Assembly = sf.GetMethod().Module.Assembly
         ' The part of the assembly name before the first "-" is used as the namespace of the aux
         ' type.
