@@ -373,7 +373,7 @@ Public Class NetFactoryImpl
                 If Not DirectCast(memberinfo, ConstructorInfo).IsPublic Then Return False
             Case MemberTypes.Method
                 Dim mi = DirectCast(memberinfo, MethodInfo)
-                If Not mi.IsPublic OrElse mi.IsSpecialName Then Return False
+                If Not mi.IsPublic OrElse (mi.IsSpecialName AndAlso Not mi.Name.StartsWith("op_")) Then Return False
             Case MemberTypes.Field
                 Dim fi = DirectCast(memberinfo, FieldInfo)
                 If Not fi.IsPublic OrElse fi.IsSpecialName Then Return False
