@@ -147,7 +147,7 @@ Namespace FendaLin.Basic
           Return GetType([Object])
         ElseIf type.IsArray Then
           ' Deproxy arrays.
-          Dim et As Type = type.GetElementType.BaseType
+          Dim et As Type = type.GetElementType
           Dim oet As Type = Deproxy(et, typemap)
           ' Reference identity tells whether deproxying changed anything, which is why Deproxy
           ' returns the same Type when nothing changed.
@@ -330,12 +330,12 @@ Namespace FendaLin.Basic
         For i As Integer = 0 To UBound(types)
           Dim t As Type = types(i)
           If CType(If(t.IsArray, t.GetElementType, t), Type).BaseType Is GetType(_TypeProxy) Then
-            ' The proxy index is parsed from the proxy type's name after its first ten characters,
-            ' and it indexes typemap_.
-            Dim index As Integer = CInt(t.Name.Substring(10))
+            ' The proxy index is the digit after the proxy type's first ten characters, and it
+            ' indexes typemap_; an array proxy keeps its brackets ("_TypeProxy0[]").
+            Dim index As Integer = CInt(t.Name.Substring(10, 1))
             Dim vt As Integer = typemap_(index)
             Dim vtname As String = factoryimpl_.GetCallbackImpl().GetVTName(vt)
-            Dim _proxy As String = "$FendaLin(" & vtname & "=" & vt & ")"
+            Dim _proxy As String = "$FendaLin(" & vtname & "=" & vt & ")" & t.Name.Substring(11)
             Dim fullname As String = t.AssemblyQualifiedName
             ' Only the first occurrence of each proxy's assembly-qualified name is replaced, one
             ' proxy argument at a time.
@@ -479,13 +479,13 @@ Namespace FendaLin.Basic
         If values.Length > 1 Then
           ReDim args(UBound(values) - 1)
           For i As Integer = 0 To UBound(args)
-            args(i) = values(i + 1)
+            args(i) = values(i)
           Next
         End If
         Dim puthint As Integer = 0
         Dim obj As Object = InvokeMember_(target, contextimpl, MemberName, newinvokekind, args, Names, puthint)
-        Util.SetOp_(InvokeKind And 15, obj, values(0))
-        values(0) = obj
+        Util.SetOp_(InvokeKind And 15, obj, values(UBound(values)))
+        values(UBound(values)) = obj
         InvokeKind = CShort((InvokeKind And &HFFF0) Or 2)
       End If
 
@@ -996,7 +996,7 @@ Namespace FendaLin.Basic
           If coclass IsNot Nothing Then t = coclass
         End If
         ' Setters are matched without the last argument type.
-        If (bindingflags And (BindingFlags.SetField Or BindingFlags.SetProperty)) <> 0 Then
+        If (bindingflags And (BindingFlags.SetField Or BindingFlags.SetProperty)) <> 0 AndAlso typeimpls IsNot Nothing Then
           ReDim Preserve typearr(UBound(typearr) - 1)
         End If
 
