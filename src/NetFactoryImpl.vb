@@ -252,7 +252,7 @@ Public Class NetFactoryImpl
             ' Anything else falls through to the typemap constructor.
             If eimpl IsNot Nothing AndAlso (eimpl.VT And &H9000000) = 0 Then
                 vt = eimpl.VT Or (t.GetArrayRank << 28)
-                Return New NetTypeImpl(Me, t, vt, LookupName(t, typemap))
+                Return New NetTypeImpl(Me, t, vt, CStr(Nothing))
             End If
         End If
         Return New NetTypeImpl(Me, t, typemap, LookupName(t, typemap))
@@ -312,7 +312,7 @@ Public Class NetFactoryImpl
         Dim eimpl As NetTypeImpl = GetNetTypeImpl(t.GetElementType)
         ' This is the only path where GetArrayRank is tested against 7. Ranks above 7 are rejected
         ' by the throw above.
-        Dim vt As Integer = eimpl.VT And CInt(IIf(t.GetArrayRank() <= 7, t.GetArrayRank() << 28, 0))
+        Dim vt As Integer = eimpl.VT Or CInt(IIf(t.GetArrayRank() <= 7, t.GetArrayRank() << 28, 0))
         Return New NetTypeImpl(Me, t, vt, CStr(Nothing))
     End Function
 
