@@ -1,0 +1,6 @@
+Namespace TestLib
+
+    Public Class Twin
+    End Class
+
+End Namespace
