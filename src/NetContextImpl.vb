@@ -732,7 +732,7 @@ Public Class NetContextImpl
                                     ' Interfaces do not report Object's members through
                                     ' reflection, so those members are added explicitly.
                                     If t.IsInterface Then
-                                        Me.AddNetMembers(dict, importdefs, Flags, "", eprefix, GetType(Object), False)
+                                        Me.AddNetMembers(dict, importdefs, Flags, Prefix, eprefix, GetType(Object), False)
                                     End If
                                 End If
                             End If
@@ -1708,7 +1708,7 @@ Public Class NetContextImpl
                     Dim mi As Reflection.MethodInfo = DirectCast(m, Reflection.MethodInfo)
                     If Not (mi.IsGenericMethodDefinition OrElse _
                             ((flags And &H800) = 0 AndAlso mi.IsStatic <> ((flags And &H10000) <> 0)) OrElse _
-                            (needparams AndAlso mi.GetParameters().Length <= 0 AndAlso mi.ReturnType Is Nothing AndAlso Not mi.ReturnType.IsArray) OrElse _
+                            (needparams AndAlso mi.GetParameters().Length <= 0 AndAlso mi.ReturnType IsNot Nothing AndAlso Not mi.ReturnType.IsArray) OrElse _
                             Not Me.IsMethodVisible(mi, t)) Then
                         s = Me.GetPrototype(importdefs, m.Name, mi, flags, abbrev, extend)
                     End If
@@ -1925,6 +1925,9 @@ Public Class NetContextImpl
         Dim waspathbased As Boolean = Me.AnyPathBasedAssemblies()
 
         If entry.reference IsNot Nothing Then
+            ' A dynamic reference string (User=2) starts or joins the dynamic tail of the user list.
+            If User = 2 AndAlso Me.firstdyn_ = Integer.MaxValue Then Me.firstdyn_ = Me.references_(1).Count
+            If User = 2 Then User = 1
             changed = (Me.references_(User).Count = 0)
             Me.references_(User).Add(entry)
         ElseIf entry.assemb IsNot Nothing Then
@@ -2179,9 +2182,9 @@ Public Class NetContextImpl
                         Return
                     End If
 
-                    ' 9 is the length of "$FendaLin("; the proxy name is the text between it and
+                    ' 10 is the length of "$FendaLin("; the proxy name is the text between it and
                     ' "=".
-                    Dim proxyname As String = Mid(prefix, index + 9, eqindex - index - 9)
+                    Dim proxyname As String = Mid(prefix, index + 10, eqindex - index - 10)
                     Dim proxytype As Type = Me.factoryimpl_.GetProxyType(proxyname, lookup, proxyindex)
                     prefix = Left(prefix, index - 1) & If(proxytype, GetType(Object)).AssemblyQualifiedName & Mid(prefix, closeindex + 1)
                     index = InStr(prefix, "$FendaLin(")
@@ -2464,7 +2467,7 @@ Public Class NetContextImpl
 
                     Do
                         For Each mi As Reflection.MemberInfo In t.GetMember(membername)
-                            If Me.GetPrototype(importdefs, 0, "", mi, False, t, False, True) = memberproto Then
+                            If Me.GetPrototype(importdefs, &H800, "", mi, False, t, False, mi.IsDefined(GetType(Runtime.CompilerServices.ExtensionAttribute), False)) = memberproto Then
                                 Return Me.GetDocSummary(mi, t)
                             End If
                         Next

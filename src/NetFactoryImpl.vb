@@ -252,7 +252,7 @@ Public Class NetFactoryImpl
             ' Anything else falls through to the typemap constructor.
             If eimpl IsNot Nothing AndAlso (eimpl.VT And &H9000000) = 0 Then
                 vt = eimpl.VT Or (t.GetArrayRank << 28)
-                Return New NetTypeImpl(Me, t, vt, LookupName(t, typemap))
+                Return New NetTypeImpl(Me, t, vt, CStr(Nothing))
             End If
         End If
         Return New NetTypeImpl(Me, t, typemap, LookupName(t, typemap))

@@ -147,7 +147,7 @@ Namespace FendaLin.Basic
           Return GetType([Object])
         ElseIf type.IsArray Then
           ' Deproxy arrays.
-          Dim et As Type = type.GetElementType.BaseType
+          Dim et As Type = type.GetElementType
           Dim oet As Type = Deproxy(et, typemap)
           ' Reference identity tells whether deproxying changed anything, which is why Deproxy
           ' returns the same Type when nothing changed.
@@ -330,12 +330,12 @@ Namespace FendaLin.Basic
         For i As Integer = 0 To UBound(types)
           Dim t As Type = types(i)
           If CType(If(t.IsArray, t.GetElementType, t), Type).BaseType Is GetType(_TypeProxy) Then
-            ' The proxy index is parsed from the proxy type's name after its first ten characters,
-            ' and it indexes typemap_.
-            Dim index As Integer = CInt(t.Name.Substring(10))
+            ' The proxy index is the digit after the proxy type's first ten characters, and it
+            ' indexes typemap_. An array's brackets follow the digit and stay in the name.
+            Dim index As Integer = CInt(t.Name.Substring(10, 1))
             Dim vt As Integer = typemap_(index)
             Dim vtname As String = factoryimpl_.GetCallbackImpl().GetVTName(vt)
-            Dim _proxy As String = "$FendaLin(" & vtname & "=" & vt & ")"
+            Dim _proxy As String = "$FendaLin(" & vtname & "=" & vt & ")" & t.Name.Substring(11)
             Dim fullname As String = t.AssemblyQualifiedName
             ' Only the first occurrence of each proxy's assembly-qualified name is replaced, one
             ' proxy argument at a time.
