@@ -160,6 +160,21 @@ Public Class ImportDefs
         Return lname
     End Function
 
+    ''' <summary>
+    ''' The reverse of UseAlias: a name that is an alias, or starts with one and a dot, gets the
+    ''' alias's target in its place. With alias "Col=System.Collections.Generic", "Col.List`1" gives
+    ''' "System.Collections.Generic.List`1". Other names come back unchanged.
+    ''' </summary>
+    Public Function ExpandAlias(ByVal name As String) As String
+        For Each alias_ As String In aliases_
+            Dim both() As String = Split(alias_, "=", 2)
+            If String.Compare(name, both(0), True) = 0 OrElse name.StartsWith(both(0) & ".", StringComparison.OrdinalIgnoreCase) Then
+                Return both(1) & Mid(name, Len(both(0)) + 1)
+            End If
+        Next
+        Return name
+    End Function
+
     Public Overrides Function ToString() As String
         Return AsString("Imports ")
     End Function

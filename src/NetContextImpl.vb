@@ -1232,6 +1232,8 @@ Public Class NetContextImpl
     End Function
 
     Private Sub FindTypeNoCache(ByVal TypeName As String, ByVal ImportPrefixs As List(Of String), ByRef t As Type)
+        ' A name written with an import alias (UseAlias) is read back through it.
+        TypeName = Me.AllImportDefs(False).ExpandAlias(TypeName)
         For i As Integer = 0 To 1
             For Each entry As Reference In Me.references_(i)
                 Dim assemb As Reflection.Assembly = entry.assemb

@@ -108,7 +108,7 @@ Public Class ContextTests
     End Sub
 
     <Fact>
-    Public Sub ImportsPrefixNamesAndAliasesOnlyWriteThem()
+    Public Sub ImportsPrefixNamesAndAliasesNameNamespaces()
         Dim bridge As Bridge = UserBridge()
         Dim context As NetContextImpl = bridge.Context
         Assert.Equal(0, Matches(context, "Widget"))
@@ -116,9 +116,12 @@ Public Class ContextTests
         context.AddImport("Col=System.Collections.Generic")
         Assert.Equal(1, Matches(context, "widget"))
         Assert.Equal({"Imports TestLib", "Imports Col=System.Collections.Generic"}, Lines(context.NetNames(14, "")))
-        ' An alias is no import prefix; names the bridge writes use it.
+        ' An alias is no import prefix; names the bridge writes use it, and read it back.
         Assert.Equal(0, Matches(context, "List`1"))
+        Assert.Equal(1, Matches(context, "col.List`1"))
+        Assert.Equal(0, Matches(context, "Collection.List`1"))
         Assert.Equal("Col.List(Of Integer) H", context.NetNames(5, "System.Collections.Generic.List(Of Integer)"))
+        Assert.Equal("Col.List(Of Integer) H", context.NetNames(5, "Col.List(Of Integer)"))
         Assert.Equal("Integer G", context.NetNames(5, "Integer"))
         Assert.Null(bridge.Factory.FactoryImpl.CreateAliasNetType("No.Such", "Nothing", 0))
 
