@@ -23,19 +23,12 @@ Public Class BoxTests
         Return b
     End Function
 
-    ''' <summary>A box the host fills through its INetUtil.</summary>
-    Private Shared Function Box(ByVal b As Bridge, ByVal value As Object) As NetBoxImpl
-        Dim nb As INetBox = b.Factory.NetUtil.CreateBox()
-        nb.SetValue(value)
-        Return NetBox.Impl(nb)
-    End Function
-
     ''' <summary>Validates a member for the arguments' types, then invokes it; errors come in ex.</summary>
     Private Shared Function Invoke(ByVal b As Bridge, ByVal t As NetTypeImpl, ByVal target As NetBoxImpl, ByVal name As String, ByVal kind As Short, ByRef ex As NetBoxImpl, ByVal ParamArray args() As Object) As NetBoxImpl
         Dim types() As NetTypeImpl = Array.ConvertAll(args, Function(a) b.Resolve(a.GetType().FullName))
         Dim lb As Boolean
         Dim member = t.Validate(b.Context, name, kind, If(args.Length = 0, Nothing, types), Array.ConvertAll(types, Function(a) a.VT()), Nothing, lb)
-        Return member.InvokeMember(target, kind, Array.ConvertAll(args, Function(a) Box(b, a)), 0, False, ex)
+        Return member.InvokeMember(target, kind, Array.ConvertAll(args, Function(a) b.Box(a)), 0, False, ex)
     End Function
 
     <Fact>
@@ -44,7 +37,7 @@ Public Class BoxTests
         Dim inttype = b.Resolve("System.Int32")
         Dim arr = b.Factory.FactoryImpl.CreateBoxImpl()
         inttype.RedimArray(arr, {5})
-        arr.SetIndexed({4}, Box(b, 42))
+        arr.SetIndexed({4}, b.Box(42))
         inttype.RedimArray(arr, {8})
         Assert.Equal(7, arr.GetUbound(0))
         Assert.Equal(42, arr.GetIndexed({4}).GetValueRaw())
@@ -66,7 +59,7 @@ Public Class BoxTests
     Public Sub ArrayBoundsRankAndRedimOfTheLastDimension()
         Dim b = NewBridge()
         Dim inttype = b.Resolve("System.Int32")
-        Dim arr = Box(b, New Integer(,) {{1, 2, 3}, {4, 5, 6}})
+        Dim arr = b.Box(New Integer(,) {{1, 2, 3}, {4, 5, 6}})
         Assert.Equal(2, arr.GetRank())
         Assert.Equal(0, arr.GetLbound(1))
         Assert.Equal(2, arr.GetUbound(1))
@@ -74,7 +67,7 @@ Public Class BoxTests
         Assert.Equal(New Integer(,) {{1, 2}, {4, 5}}, arr.AsArray())
         inttype.RedimArray(arr, {2, 4})
         Assert.Equal(New Integer(,) {{1, 2, 0, 0}, {4, 5, 0, 0}}, arr.AsArray())
-        Assert.Throws(Of InvalidCastException)(Function() Box(b, 1).AsArray())
+        Assert.Throws(Of InvalidCastException)(Function() b.Box(1).AsArray())
 
         ' An array type has its element's VT with the rank in the high bits, however it is reached.
         Dim rank2 = inttype.CreateArrayNetTypeImpl(2)
@@ -87,7 +80,7 @@ Public Class BoxTests
     <Fact>
     Public Sub EnumeratorWalksToItsEndAndResets()
         Dim b = NewBridge()
-        Dim e = Box(b, New List(Of String) From {"a", "b"}).GetEnumerator()
+        Dim e = b.Box(New List(Of String) From {"a", "b"}).GetEnumerator()
         Assert.True(e.EnumeratorMoveNext())
         Assert.Equal("a", e.EnumeratorCurrent().ToString())
         Assert.True(e.EnumeratorMoveNext())
@@ -100,10 +93,10 @@ Public Class BoxTests
     <Fact>
     Public Sub ConversionsFormattingCopyAndStringBuilders()
         Dim b = NewBridge()
-        Dim text = Box(b, "1,5")
+        Dim text = b.Box("1,5")
         Assert.Equal(1.5, text.ToDouble(New CultureInfo("de-DE")))
-        Assert.Equal(42, Box(b, "42").ToInt32(CultureInfo.InvariantCulture))
-        Dim number = Box(b, 255)
+        Assert.Equal(42, b.Box("42").ToInt32(CultureInfo.InvariantCulture))
+        Dim number = b.Box(255)
         Assert.Equal("FF", number.Format("X"))
         Assert.Equal("Integer", number.GetTypeName(False))
         Assert.Equal("System.Int32", number.GetTypeName(True))
@@ -111,9 +104,9 @@ Public Class BoxTests
         Assert.Equal("255", number.ToString2())
         Assert.Equal("Nothing", b.Factory.FactoryImpl.CreateBoxImpl().ToString2())
         Assert.True(number.Copy().Equals(number))
-        Assert.False(Box(b, "a"c).Equals(Box(b, "a")))
+        Assert.False(b.Box("a"c).Equals(b.Box("a")))
 
-        Dim sb = Box(b, New Text.StringBuilder("abc", 40))
+        Dim sb = b.Box(New Text.StringBuilder("abc", 40))
         sb.SetStringBuilderValue("xyz")
         Assert.Equal("xyz", sb.ToString())
         Assert.Equal(40, sb.GetStringBuilderCapacity())
@@ -123,11 +116,11 @@ Public Class BoxTests
     <Fact>
     Public Sub BoxCastConvertsAndWrapsAsNullable()
         Dim b = NewBridge()
-        Dim converted = b.Resolve("System.Int32").BoxCast(Box(b, "5"), 0)
+        Dim converted = b.Resolve("System.Int32").BoxCast(b.Box("5"), 0)
         Assert.Equal(5, Assert.IsType(Of Integer)(converted.GetValueRaw()))
         Dim nullable = b.Resolve("System.Nullable`1[System.Int32]")
         Assert.Equal(&H100008, nullable.NullableVT())
-        Dim small = Box(b, CShort(3))
+        Dim small = b.Box(CShort(3))
         nullable.WrapAsNullable(small)
         Assert.Equal(3, Assert.IsType(Of Integer)(small.GetValueRaw()))
     End Sub
@@ -136,10 +129,10 @@ Public Class BoxTests
     Public Sub CastKinds()
         Dim b = NewBridge()
         ' Convert: an enum, a conversion operator.
-        Assert.Equal(DayOfWeek.Friday, Assert.IsType(Of DayOfWeek)(b.Resolve("System.DayOfWeek").BoxCast(Box(b, 5), 0).GetValueRaw()))
-        Assert.Equal(5D, Assert.IsType(Of Decimal)(b.Resolve("System.Decimal").BoxCast(Box(b, 5), 0).GetValueRaw()))
+        Assert.Equal(DayOfWeek.Friday, Assert.IsType(Of DayOfWeek)(b.Resolve("System.DayOfWeek").BoxCast(b.Box(5), 0).GetValueRaw()))
+        Assert.Equal(5D, Assert.IsType(Of Decimal)(b.Resolve("System.Decimal").BoxCast(b.Box(5), 0).GetValueRaw()))
         ' Inherits keeps the value or throws; implements gives Nothing; other kinds give Nothing.
-        Dim text = Box(b, "5")
+        Dim text = b.Box("5")
         Assert.Equal("5", b.Resolve("System.IComparable").BoxCast(text, 1).GetValueRaw())
         Dim disposable = b.Resolve("System.IDisposable")
         Assert.Throws(Of InvalidCastException)(Function() disposable.BoxCast(text, 1))
@@ -230,7 +223,7 @@ Public Class BoxTests
         Dim matches As Integer
         Assert.Null(b.Context.ResolveNetTypeImpl("System.IO.File", matches))
         Assert.Equal(0, matches)
-        Dim file = Box(b, GetType(IO.File)).AsNetType()
+        Dim file = b.Box(GetType(IO.File)).AsNetType()
         Dim ex As NetBoxImpl = Nothing
         Assert.Equal("Call not allowed.", Assert.Throws(Of Exception)(Function() Invoke(b, file, Nothing, "Delete", 32, ex, "x")).Message)
         Dim env = b.Resolve("System.Environment")

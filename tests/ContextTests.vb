@@ -39,12 +39,6 @@ Public Class ContextTests
         Return text.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
     End Function
 
-    Private Shared Function Box(ByVal bridge As Bridge, ByVal value As Object) As NetBoxImpl
-        Dim boximpl As NetBoxImpl = bridge.Factory.FactoryImpl.CreateBoxImpl()
-        NetBox.Wrap(boximpl).SetValue(value)
-        Return boximpl
-    End Function
-
     <Fact>
     Public Sub UserAssemblyAndImportResolveATypeAndListItsMembers()
         Dim bridge As Bridge = UserBridge()
@@ -81,11 +75,11 @@ Public Class ContextTests
         Dim name1 As String = DirectCast(lib1.GetValueRaw(), Assembly).FullName
         Assert.False(context.AddAssembly(0, 1, lib1))
         Assert.False(context.AddAssembly(0, 1, bridge.Factory.FactoryImpl.LoadAssembly("system.dll")))
-        Assert.False(context.AddAssembly(0, 1, Box(bridge, "Missing.Lib")))
+        Assert.False(context.AddAssembly(0, 1, bridge.Box("Missing.Lib")))
         Assert.Same(lib1.GetValueRaw(), context.ResolveAssembly(Nothing, New ResolveEventArgs(name1)))
 
         ' The dynamic tail, never offered to the resolver, is dropped as a whole.
-        context.AddAssembly(0, 2, Box(bridge, "Dynamic.Lib"))
+        context.AddAssembly(0, 2, bridge.Box("Dynamic.Lib"))
         context.AddAssembly(0, 2, lib2)
         Assert.Equal(2, Matches(context, "TestLib.Twin"))
         Assert.Null(context.ResolveAssembly(Nothing, New ResolveEventArgs(DirectCast(lib2.GetValueRaw(), Assembly).FullName)))

@@ -3,13 +3,6 @@ Imports FendaLin.Basic
 Imports Xunit
 
 Public Class DynamicTests
-    ''' <summary>A box holding a value, as the host fills one through INetBox.SetValue.</summary>
-    Private Shared Function Box(ByVal bridge As Bridge, ByVal value As Object) As NetBoxImpl
-        Dim boximpl As NetBoxImpl = bridge.Factory.FactoryImpl.CreateBoxImpl()
-        NetBox.Wrap(boximpl).SetValue(value)
-        Return boximpl
-    End Function
-
     ''' <summary>
     ''' The job: a record "Name Age" built by CreateDynamic, read and written by name through its
     ''' box, an absent field read as Nothing; an array of three values read by index and length.
@@ -19,17 +12,17 @@ Public Class DynamicTests
         Dim bridge As New Bridge
         Dim factoryimpl As NetFactoryImpl = bridge.Factory.FactoryImpl
 
-        Dim record As NetBoxImpl = factoryimpl.CreateDynamic("Name Age", {Box(bridge, "Ann"), Box(bridge, 41)})
+        Dim record As NetBoxImpl = factoryimpl.CreateDynamic("Name Age", {bridge.Box("Ann"), bridge.Box(41)})
         Assert.True(record.IsDynamic())
         Assert.Equal("Ann", record.GetDynamicField("Name").GetValueRaw())
         Assert.Equal(41, record.GetDynamicField("age").GetValueRaw())
-        record.SetDynamicField("Age", Box(bridge, 42))
+        record.SetDynamicField("Age", bridge.Box(42))
         Assert.Equal(42, record.GetDynamicField("Age").GetValueRaw())
         Assert.Null(record.GetDynamicField("Height"))
         Assert.Equal("Name" & vbCrLf & "Age" & vbCrLf, record.GetDynamicNames())
         Assert.Equal("{Name=Ann, Age=42}", record.ToString())
 
-        Dim arr As NetBoxImpl = factoryimpl.CreateDynamic(Nothing, {Box(bridge, 1), Box(bridge, "two"), Box(bridge, 3.5)})
+        Dim arr As NetBoxImpl = factoryimpl.CreateDynamic(Nothing, {bridge.Box(1), bridge.Box("two"), bridge.Box(3.5)})
         Assert.True(arr.IsDynamic())
         Assert.Equal(3, arr.GetDynamicLength())
         Assert.Equal("two", arr.GetDynamicIndexed(1).GetValueRaw())
@@ -48,11 +41,11 @@ Public Class DynamicTests
         Dim dict As IDictionary(Of String, Object) = expando
         dict("Name") = "Ann"
         dict("Age") = 41
-        Dim boximpl As NetBoxImpl = Box(bridge, expando)
+        Dim boximpl As NetBoxImpl = bridge.Box(expando)
         Assert.True(boximpl.IsDynamic())
         Assert.Equal("Name" & vbCrLf & "Age" & vbCrLf, boximpl.GetDynamicNames())
         Assert.Equal("Ann", boximpl.GetDynamicField("Name").GetValueRaw())
-        boximpl.SetDynamicField("Town", Box(bridge, "Oslo"))
+        boximpl.SetDynamicField("Town", bridge.Box("Oslo"))
         Assert.Equal("Oslo", dict("Town"))
 
         Dim record As NetBoxImpl = boximpl.GetDynamic()
@@ -75,7 +68,7 @@ Public Class DynamicTests
     <Fact>
     Public Sub StructureFlattenedIntoARecord()
         Dim bridge As New Bridge
-        Dim spotbox As NetBoxImpl = Box(bridge, New Spot With {.X = 3, .Y = 4})
+        Dim spotbox As NetBoxImpl = bridge.Box(New Spot With {.X = 3, .Y = 4})
         Assert.False(spotbox.IsDynamic())
         Assert.Null(spotbox.GetDynamicNames())
         Dim record As NetBoxImpl = spotbox.GetDynamic()
@@ -100,13 +93,13 @@ Public Class DynamicTests
                                                    asked.Add(t.Name & "." & name)
                                                    Return name = "Age"
                                                End Function)
-        Dim record As NetBoxImpl = factoryimpl.CreateDynamic("Name Age", {Box(bridge, "Ann"), Box(bridge, 41)})
+        Dim record As NetBoxImpl = factoryimpl.CreateDynamic("Name Age", {bridge.Box("Ann"), bridge.Box(41)})
         Assert.Equal(41, record.GetDynamicField("Age").GetValueRaw())
         Dim ex As Exception = Assert.Throws(Of Exception)(Function() record.GetDynamicField("Name"))
         Assert.Equal("Dynamic method call not allowed.", ex.Message)
-        Assert.Throws(Of Exception)(Sub() record.SetDynamicField("Name", Box(bridge, "Bo")))
+        Assert.Throws(Of Exception)(Sub() record.SetDynamicField("Name", bridge.Box("Bo")))
 
-        Dim arr As NetBoxImpl = factoryimpl.CreateDynamic(Nothing, {Box(bridge, 1)})
+        Dim arr As NetBoxImpl = factoryimpl.CreateDynamic(Nothing, {bridge.Box(1)})
         Assert.Throws(Of Exception)(Function() arr.GetDynamicIndexed(0))
         Assert.Throws(Of Exception)(Function() arr.GetDynamicLength())
         Assert.Equal({"_DynamicStructure.Age", "_DynamicStructure.Name", "_DynamicStructure.Name",

@@ -22,6 +22,13 @@ Public Class Bridge
         Context.AddSystemAssemblies(False)
     End Sub
 
+    ''' <summary>A box the host fills through its INetUtil.</summary>
+    Public Function Box(ByVal value As Object) As NetBoxImpl
+        Dim nb As NETCOMMANDLib.INetBox = Factory.NetUtil.CreateBox()
+        nb.SetValue(value)
+        Return NetBox.Impl(nb)
+    End Function
+
     ''' <summary>Resolves a script name that must match exactly one type.</summary>
     Public Function Resolve(ByVal name As String) As NetTypeImpl
         Dim matches As Integer
