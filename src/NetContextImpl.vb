@@ -1632,6 +1632,7 @@ Public Class NetContextImpl
     Private Function GetDocSummary(ByVal assemb As Reflection.Assembly, ByVal key As String) As String
         Dim xdoc As System.Xml.XmlDocument = Me.docxdoccache_
         If Me.docassembcache_ IsNot assemb Then
+            xdoc = Nothing
             Dim file As String = Me.GetDocFile(assemb)
             If Not String.IsNullOrEmpty(file) Then
                 xdoc = New System.Xml.XmlDocument()
@@ -1669,10 +1670,10 @@ Public Class NetContextImpl
     End Function
 
     ''' <summary>
-    ''' Keeps FullName up to its first comma.
+    ''' Keeps FullName up to its first comma; a nested type's "+" becomes ".", as in the doc file.
     ''' </summary>
     Private Function GetDocTypeName(ByVal t As Type) As String
-        Return Split(t.FullName, ",", 2)(0)
+        Return Replace(Split(t.FullName, ",", 2)(0), "+", ".")
     End Function
 
     ''' <summary>
@@ -1842,7 +1843,7 @@ Public Class NetContextImpl
     Public Sub AddSystemAssemblies(ByVal UseWPF As Boolean)
         Dim list As New List(Of Reflection.Assembly)
         list.Add(GetType(Integer).Assembly)
-        list.Add(GetType(System.Collections.Generic.Stack(Of Integer)).Assembly)
+        list.Add(GetType(System.Uri).Assembly)
         list.Add(GetType(System.Linq.Enumerable).Assembly)
         list.Add(GetType(System.Xml.XmlAttribute).Assembly)
         If UseWPF Then
@@ -2448,7 +2449,7 @@ Public Class NetContextImpl
                     If index <> 0 Then
                         memberproto = Mid(Prefix, index + 1)
                         Prefix = Left(Prefix, index - 1)
-                        index = InStr(memberproto, "(")
+                        index = memberproto.IndexOfAny(New Char() {"("c, " "c}) + 1
                         If index <> 0 Then
                             membername = Left(memberproto, index - 1)
                         Else

@@ -834,7 +834,7 @@ Public Class NetFactoryImpl
         Dim pis() As PropertyInfo = type.GetProperties
         For Each pi As PropertyInfo In pis
             Dim mi As MethodInfo = pi.GetGetMethod
-            If mi.IsStatic OrElse Not mi.IsPublic OrElse pi.IsSpecialName OrElse pi.GetIndexParameters.Length <> 0 OrElse Not Me.IsMemberAllowed(type, pi) Then Continue For
+            If mi Is Nothing OrElse mi.IsStatic OrElse Not mi.IsPublic OrElse pi.IsSpecialName OrElse pi.GetIndexParameters.Length <> 0 OrElse Not Me.IsMemberAllowed(type, pi) Then Continue For
             If s.Length > 0 Then s.Append(" ")
             s.Append(pi.Name)
             v.Add(pi.GetValue(value, Nothing))

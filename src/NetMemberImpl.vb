@@ -393,7 +393,7 @@ Public Class NetMemberImpl
                         ' Only methods declared to return Object have their run-time result
                         ' checked here.
                         If (mi.ReturnType Is GetType(Object)) AndAlso (Not factoryimpl_.IsResultAllowed(result)) Then
-                            Throw New Exception(String.Format("Type {0} is not allowed.", mi.DeclaringType.FullName))
+                            Throw New Exception(String.Format("Type {0} is not allowed.", result.GetType().FullName))
                         End If
                     End If
 

@@ -1479,6 +1479,8 @@ nextstep:
           opname = "op_Division"
         Case 3
           opname = "op_IntegerDivision"
+        Case 4
+          opname = "op_Modulus"
         Case 5
           opname = "op_Addition"
         Case 6

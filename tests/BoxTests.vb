@@ -181,14 +181,14 @@ Public Class BoxTests
         Assert.Equal("inner", DirectCast(inner.GetValueRaw(), Exception).Message)
     End Sub
 
-    ''' <summary>The host's rules, handed over through GetInitData: File, Exit, Shell and Kill refused.</summary>
+    ''' <summary>The host's rules, handed over through GetInitData: File, StringBuilder, Exit, Shell and Kill refused.</summary>
     Private Class HostRules
         Public Checks As Hashtable
         Public Terminated As Exception
 
         Public Sub New(ByVal f As NetFactoryImpl)
             Dim init = DirectCast(f.GetInitData(), Hashtable)
-            init("AllowType") = New Func(Of Type, Boolean)(Function(t) t IsNot GetType(IO.File))
+            init("AllowType") = New Func(Of Type, Boolean)(Function(t) t IsNot GetType(IO.File) AndAlso t IsNot GetType(Text.StringBuilder))
             ' Exit is refused, and so are the members of the types the factory refuses.
             init("AllowMember") = New Func(Of Type, MemberInfo, Boolean)(Function(t, mi) mi.Name <> "Exit" AndAlso Check("IsTypeAllowed", mi.DeclaringType))
             init("AllowBuiltin") = New Func(Of String, Boolean)(Function(name) name <> "Shell")
@@ -229,6 +229,10 @@ Public Class BoxTests
         Dim env = b.Resolve("System.Environment")
         Assert.Equal("Call not allowed.", Assert.Throws(Of Exception)(Function() Invoke(b, env, Nothing, "Exit", 32, ex, 1)).Message)
         Assert.Equal(Environment.NewLine, Invoke(b, env, Nothing, "NewLine", 33, ex).GetValueRaw())
+        ' A method declared As Object is refused by the type of what it gives.
+        Dim values = b.Box(New Object() {New Text.StringBuilder})
+        Invoke(b, b.Resolve("System.Array"), values, "GetValue", 0, ex, 0)
+        Assert.Equal("Type System.Text.StringBuilder is not allowed.", DirectCast(ex.GetValueRaw(), Exception).Message)
     End Sub
 
     <Fact>

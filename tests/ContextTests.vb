@@ -243,9 +243,9 @@ Public Class ContextTests
     Public Sub ReferenceListings()
         Dim context As NetContextImpl = UserBridge().Context
         Dim path As String = LibPath("TestLib")
-        ' (Mono keeps Stack(Of T) in mscorlib.)
-        Dim system() As String = {GetType(Integer), GetType(Stack(Of Integer)), GetType(Enumerable), GetType(Xml.XmlAttribute)}.Select(Function(t) t.Assembly.FullName).Distinct().ToArray()
+        Dim system() As String = {GetType(Integer), GetType(Uri), GetType(Enumerable), GetType(Xml.XmlAttribute)}.Select(Function(t) t.Assembly.FullName).Distinct().ToArray()
         Assert.Equal(system, Lines(context.NetNames(7, "")))
+        Assert.Equal(1, Matches(context, "System.Text.RegularExpressions.Regex"))
         ' The first system reference goes without saying; the user's are relative to AppDir.
         Dim references() As String = system.Skip(1).Select(Function(name) "'#Reference $#" & name).ToArray()
         Assert.Equal(references, Lines(context.NetNames(9 Or &H200, "")))
@@ -263,5 +263,12 @@ Public Class ContextTests
         Assert.Equal("A documented widget.", context.NetNames(5 Or &H1000000, "Widget"))
         Assert.Equal("Appends a part and gives the new count.", context.NetNames(5 Or &H1000000, "Widget|AppendPart(ByVal part As String) As Integer"))
         Assert.Equal("Gives twice n.", context.NetNames(5 Or &H1000000, "WidgetExtensions|Twice(ByVal n As Integer) As Integer"))
+        Assert.Equal("The size in parts.", context.NetNames(5 Or &H1000000, "Widget|Size As Integer"))
+        Assert.Equal("A part of a widget.", context.NetNames(5 Or &H1000000, "Widget.Inner"))
+        Assert.Equal("One of two.", context.NetNames(5 Or &H1000000, "Twin"))
+        ' An assembly without a doc file has no summaries.
+        context.AddAssembly(0, 1, Nothing)
+        context.AddAssembly(0, 1, bridge.Factory.FactoryImpl.LoadAssemblyFile(LibPath("TestLib2")))
+        Assert.Null(context.NetNames(5 Or &H1000000, "Twin"))
     End Sub
 End Class

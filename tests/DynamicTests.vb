@@ -57,6 +57,10 @@ Public Class DynamicTests
     Public Structure Spot
         Public X As Integer
         Public Property Y As Integer
+        Public WriteOnly Property Z As Integer
+            Set(ByVal value As Integer)
+            End Set
+        End Property
         Public Shared Origin As Spot
     End Structure
 

@@ -211,6 +211,8 @@ Public Class InvokeTests
         Dim dectype As NetTypeImpl = bridge_.Resolve("System.Decimal")
         Dim plus As NetMemberImpl = dectype.ValidateDyadicOp(NetDyadicOp.Add, dectype, dectype.VT())
         Assert.Equal(3.75D, Invoke(plus, Nothing, 32, {Box(1.5D), Box(2.25D)}, byrefs))
+        Dim modulus As NetMemberImpl = dectype.ValidateDyadicOp(NetDyadicOp.Mod, dectype, dectype.VT())
+        Assert.Equal(1.5D, Invoke(modulus, Nothing, 32, {Box(5.5D), Box(2D)}, byrefs))
 
         Dim probe As NetTypeImpl = User("InvokeProbe")
         Dim sum As Object = Invoke(probe.ValidateDyadicOp(NetDyadicOp.Add, probe, probe.VT()), Nothing, 32, {Box(New InvokeProbe(5)), Box(New InvokeProbe(7))}, byrefs)

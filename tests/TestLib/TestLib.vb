@@ -9,6 +9,7 @@ Namespace TestLib
             Return part.Length
         End Function
 
+        ''' <summary>The size in parts.</summary>
         Public Property Size As Integer
 
         Public Event Changed As EventHandler
@@ -17,6 +18,7 @@ Namespace TestLib
             Return New Widget
         End Function
 
+        ''' <summary>A part of a widget.</summary>
         Public Class Inner
             Public Class Leaf
             End Class
@@ -45,6 +47,7 @@ Namespace TestLib
     End Module
 
     ' Also defined by TestLib2: ambiguous when both are referenced.
+    ''' <summary>One of two.</summary>
     Public Class Twin
     End Class
 
