@@ -197,11 +197,12 @@ Namespace FendaLin.Basic
         Throw
       End Try
       ' No candidate matched. Each candidate is retried with parameter types in place of _Delegate
-      ' arguments that sit at delegate parameters. Each candidate needs at least types.Length
-      ' parameters here.
+      ' arguments that sit at delegate parameters. A candidate with fewer parameters than
+      ' types.Length is passed over here.
       If methodbase Is Nothing Then
         'Try to convert _Delegate to a compatible type.
         For index As Integer = 0 To UBound(match)
+          If match(index).GetParameters().Length < types.Length Then Continue For
           Dim coerced() As Type = Nothing
           ReDim coerced(UBound(types))
           Dim coerce As Boolean = False
@@ -244,13 +245,15 @@ Namespace FendaLin.Basic
     End Function
 
     Private Function CoerceArgs(params() As ParameterInfo, args() As Object, culture As CultureInfo) As Boolean
-      Dim argtypes(params.Length - 1) As Type
-      For i As Integer = 0 To params.Length - 1
-        If args(i) IsNot Nothing Then argtypes(i) = args(i).GetType()
+      ' Only the arguments given are typed and coerced; Nothing counts as Object.
+      Dim argtypes(Math.Min(params.Length, args.Length) - 1) As Type
+      For i As Integer = 0 To UBound(argtypes)
+        argtypes(i) = If(args(i) Is Nothing, GetType(Object), args(i).GetType())
       Next
       If Me.CoerceTypes(params, argtypes) = False Then Return False
       Dim pos As Integer = 0
       For Each p In params
+        If pos > UBound(args) Then Exit For
         args(pos) = Me.CoerceArg(args(pos), p.ParameterType, culture)
         pos += 1
       Next

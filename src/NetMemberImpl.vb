@@ -477,7 +477,7 @@ Public Class NetMemberImpl
 
         Dim t As Type = GetParameterType(Index)
 
-        Return factoryimpl_.FindOrCreateNetTypeImpl(t, resulttypemap_)
+        Return factoryimpl_.FindOrCreateNetTypeImpl(t, typemap_)
 
     End Function
 

@@ -910,7 +910,7 @@ Namespace FendaLin.Basic
 
     Friend Shared Function RequiresParams(ByVal mi As Reflection.MemberInfo, ByVal pis() As Reflection.ParameterInfo, ByVal [extension] As Boolean) As Boolean
       Dim cnt As Integer = If([extension], 1, 0)
-      If pis Is Nothing OrElse pis.Length < cnt Then Return False
+      If pis Is Nothing OrElse pis.Length <= cnt Then Return False
       If cnt = pis.Length AndAlso IsParamArray(mi) Then Return False
       Return Not pis(cnt).IsOptional
     End Function

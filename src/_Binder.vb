@@ -149,6 +149,8 @@ Namespace FendaLin.Basic
             If _method Is Nothing Then
 
                 For i As Integer = 0 To UBound(match)
+                    ' A candidate with fewer parameters than types is passed over.
+                    If match(i).GetParameters().Length < types.Length Then Continue For
                     Dim argTypes() As Type = Nothing
 
                     ReDim argTypes(UBound(types))
@@ -209,10 +211,10 @@ Namespace FendaLin.Basic
         Private Function CoerceArgs(params() As System.Reflection.ParameterInfo, _
                                     args() As Object, _
                                     culture As CultureInfo) As Boolean
-            ' Coerce the argument types
-            Dim argTypes(params.Length - 1) As Type
-            For i As Integer = 0 To params.Length - 1
-                If (args(i) IsNot Nothing) Then argTypes(i) = args(i).GetType
+            ' Coerce the argument types given; Nothing counts as Object.
+            Dim argTypes(Math.Min(params.Length, args.Length) - 1) As Type
+            For i As Integer = 0 To UBound(argTypes)
+                argTypes(i) = If(args(i) Is Nothing, GetType(Object), args(i).GetType)
             Next
 
             ' Get list of compatible types.
@@ -221,6 +223,7 @@ Namespace FendaLin.Basic
             ' Coerce Args to Compatible Type
             Dim index As Integer = 0
             For Each p As System.Reflection.ParameterInfo In params
+                If index > UBound(args) Then Exit For
                 args(index) = CoerceArg(args(index), p.ParameterType, culture)
                 index = index + 1
             Next

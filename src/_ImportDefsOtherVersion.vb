@@ -228,6 +228,8 @@ Friend Class _Binder
             ' For each candidate, an argument of type _Delegate takes that candidate's delegate
             ' parameter type, and the candidate is tried alone.
             For i As Integer = 0 To UBound(match)
+                ' A candidate with fewer parameters than types is passed over.
+                If match(i).GetParameters.Length < types.Length Then Continue For
                 Dim types_types() As Type = Nothing
                 ReDim types_types(UBound(types))
                 Dim newtypes As Boolean = False
@@ -278,15 +280,17 @@ Friend Class _Binder
     End Function
 
     Private Function CoerceArgs(ByVal params As ParameterInfo(), ByVal args() As Object, ByVal culture As CultureInfo) As Boolean
-        Dim ptypes(params.Length - 1) As Type
-        For i As Integer = 0 To params.Length - 1
-            If args(i) IsNot Nothing Then ptypes(i) = args(i).GetType
+        ' Only the arguments given are typed and coerced; Nothing counts as Object.
+        Dim ptypes(Math.Min(params.Length, args.Length) - 1) As Type
+        For i As Integer = 0 To UBound(ptypes)
+            ptypes(i) = If(args(i) Is Nothing, GetType(Object), args(i).GetType)
         Next
         If Not CoerceTypes(params, ptypes) Then
             Return False
         End If
         Dim p As Integer = 0
         For Each m As ParameterInfo In params
+            If p > UBound(args) Then Exit For
             args(p) = CoerceArg(args(p), m.ParameterType, culture)
             p += 1
         Next

@@ -70,7 +70,7 @@ internal class _SearchCriteria
             foreach (MemberInfo mi in mis)
             {
                 int score = this.Match_(mi, null, defargtypes);
-                if (score > 0)
+                if (score > highscore)
                 {
                     highscore = score;
                     best = mi;

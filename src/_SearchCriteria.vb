@@ -51,7 +51,7 @@ Friend Class _SearchCriteria
 
             For Each mi As MemberInfo In mis
                 Dim score As Integer = Match_(mi, defargtypes)
-                If score > 0 Then
+                If score > highscore Then
                     highscore = score
                     best = mi
                 End If

@@ -36,7 +36,26 @@ Public Class InvokeProbe
     Public Shared Function Sum(ByVal ParamArray xs() As Integer) As Integer
         Return xs.Sum()
     End Function
+
+    Public Shared Function Label(ByVal n As Integer, ByVal text As String) As String
+        Return n & ":" & text
+    End Function
 End Class
+
+Namespace ProbeExtensions
+    ''' <summary>Two overloads, one with fewer parameters than a call that the other takes.</summary>
+    Public Module Scaling
+        <Runtime.CompilerServices.Extension>
+        Public Function Scaled(ByVal p As InvokeProbe, ByVal a As Integer, ByVal b As Integer) As Integer
+            Return p.Cents * a + b
+        End Function
+
+        <Runtime.CompilerServices.Extension>
+        Public Function Scaled(ByVal p As InvokeProbe, ByVal ParamArray xs() As Integer) As Integer
+            Return -1
+        End Function
+    End Module
+End Namespace
 
 ''' <summary>A shared property reached only through the base type.</summary>
 Public Class InvokeProbeChild
@@ -109,6 +128,10 @@ Public Class InvokeTests
         Assert.Equal(3.0, Invoke(abs, Nothing, 32, {Box(-3)}, 0))
         Assert.Equal(4.5, Run(math, Nothing, "Max", 32, Box(3.5), Box(4.5)))
         Assert.Throws(Of ArgumentException)(Function() Validate(math, "Max", 32, {Box(3)}))
+        ' No constructor takes a TimeSpan; of those that take one untyped argument, the best
+        ' (Integer) is chosen, not the last (String).
+        Dim sbtype As NetTypeImpl = bridge_.Resolve("System.Text.StringBuilder")
+        Assert.Equal("System.Int32", Validate(sbtype, "", 32, {Box(TimeSpan.Zero)}).ParameterNetType(0).Name())
     End Sub
 
     <Fact>
@@ -132,6 +155,13 @@ Public Class InvokeTests
         Assert.Equal(0, Run(probe, Nothing, "Sum", 32))
         Assert.Equal(5, Run(probe, Nothing, "Sum", 32, Box(New Integer() {2, 3})))
         Assert.Equal("a,b,c", Run(bridge_.Resolve("System.String"), Nothing, "Join", 32, Box(","), Box("a"), Box("b"), Box("c")))
+        ' Late bound, an argument the binder converts: with the optional one left out, and beside
+        ' Nothing.
+        Dim hint As Integer
+        Dim ex As NetBoxImpl = Nothing
+        Assert.Equal(207, probe.InvokeMember(Nothing, bridge_.Context, "Opt", 32, {Box(2.5)}, Nothing, hint, ex).GetValueRaw())
+        Assert.Equal("2:", probe.InvokeMember(Nothing, bridge_.Context, "Label", 32, {Box(2.5), Box(Nothing)}, Nothing, 0, ex).GetValueRaw())
+        Assert.Null(ex)
     End Sub
 
     <Fact>
@@ -167,6 +197,15 @@ Public Class InvokeTests
         Dim ex As NetBoxImpl = Nothing
         Assert.Equal(5, listtype.InvokeMember(list, bridge_.Context, "Sum", 0, Nothing, Nothing, hint, ex).GetValueRaw())
         Assert.Equal(Integer.MaxValue, hint)
+
+        ' Kind &H6000 wants a method whose first parameter is required: First(source) has none.
+        Dim latebound As Boolean
+        Assert.Equal("First", listtype.Validate(bridge_.Context, "First", &H6000, Nothing, Nothing, Nothing, latebound).Name())
+
+        ' Arguments converted for the overload with as many parameters, past one with fewer.
+        bridge_.Context.AddImport("ProbeExtensions")
+        Dim probe As NetTypeImpl = User("InvokeProbe")
+        Assert.Equal(32, Run(probe, Box(New InvokeProbe(10)), "Scaled", 0, Box(3.0), Box(2.0)))
     End Sub
 
     <Fact>
