@@ -70,6 +70,7 @@ Public Class ImportDefs
             If IsAnAlias(import) Then
                 If Not aliases_.Contains(import) Then
                     aliases_.Add(import)
+                    revaliases_ = Nothing
                 End If
             ElseIf Not Me.Imps.Exists(Function(value As String) String.Compare(value, import, True) = 0) AndAlso Not imps_.Contains(import) Then
                 imps_.Add(import)
@@ -112,7 +113,7 @@ Public Class ImportDefs
             ' "System.IO.File" gives "IO.File" and then "File".
             For Each import As String In imps_
                 If Not String.IsNullOrEmpty(import) AndAlso _
-                    String.Compare(Left(name, import.Length) & ".", import & ".", True) = 0 Then
+                    String.Compare(Left(name, import.Length + 1), import & ".", True) = 0 Then
                     lname = Mid(name, import.Length + 2)
                     If Not String.IsNullOrEmpty(lname) AndAlso _
                         lname.Length < iname.Length AndAlso Not comcallback.IsComType(lname) Then

@@ -80,12 +80,13 @@ Public Class NetContextImpl
 
     ''' <summary>
     ''' Children fall through to this context for lookups, so their cached results may depend on
-    ''' this context's references and must be dropped with ours. The documentation cache and
-    ''' globalfindmembercache_ are left as they are.
+    ''' this context's references and must be dropped with ours. The documentation cache is left
+    ''' as it is.
     ''' </summary>
     Private Sub ClearCache()
         Me.findtypecache_.Clear()
         Me.findmembercache_.Clear()
+        Me.globalfindmembercache_.Clear()
         Me.findextendcache_.Clear()
         Me.allowedtypecache_.Clear()
         Me.allimportdefscache_(0) = Nothing

@@ -88,8 +88,12 @@ Public Class ContextTests
         Assert.Equal(1, Matches(context, "TestLib.Twin"))
         Assert.Equal({"!Missing.Lib"}, Lines(context.NetNames(9, "")).Where(Function(line) line.StartsWith("!")))
 
+        ' The type holding a member, looked up with the imports given, is lost with its assembly.
+        Dim create As String = ":Create" & vbCrLf & "TestLib.Widget"
+        Assert.Equal("TestLib.Widget H", context.NetNames(5, create))
         Assert.True(context.AddAssembly(0, 1, Nothing))
         Assert.Equal(0, Matches(context, "TestLib.Twin"))
+        Assert.Equal("", context.NetNames(5, create))
         Assert.Null(context.ResolveAssembly(Nothing, New ResolveEventArgs(name1)))
 
         ' The system list is trimmed back to what AddSystemAssemblies left, plus Sys=1 additions.
@@ -118,6 +122,11 @@ Public Class ContextTests
         Assert.Equal("Col.List(Of Integer) H", context.NetNames(5, "Col.List(Of Integer)"))
         Assert.Equal("Integer G", context.NetNames(5, "Integer"))
         Assert.Null(bridge.Factory.FactoryImpl.CreateAliasNetType("No.Such", "Nothing", 0))
+
+        ' An import that names a type shortens the names under it, not one that only begins with it.
+        context.AddImport("System")
+        context.AddImport("System.Console")
+        Assert.Equal("ConsoleColor F", context.NetNames(5, "System.ConsoleColor"))
 
         context.AddImport("")
         Assert.Equal(0, Matches(context, "Widget"))
