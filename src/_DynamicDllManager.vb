@@ -60,10 +60,15 @@ Friend Module _DynamicDllManager
     Private ReadOnly mutex_ As System.Threading.Mutex
 
     Public Sub New(ByVal mutex As System.Threading.Mutex)
-        ' Only a wait that returns True is released in Dispose.
-        If mutex.WaitOne(-1, False) Then
+        ' Only a wait that returns True is released in Dispose. A wait on a mutex whose holder
+        ' ended without releasing it throws, yet owns it too.
+        Try
+            If mutex.WaitOne(-1, False) Then
+                mutex_ = mutex
+            End If
+        Catch ex As System.Threading.AbandonedMutexException
             mutex_ = mutex
-        End If
+        End Try
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -61,6 +61,20 @@ Public Class MacroTests
     End Sub
 
     <Fact>
+    Public Sub CompileTakesAndReleasesTheLockOfAHolderThatEnded()
+        Const name As String = "FendaLin.Basic.DynamicDllManager.Lock"
+        Dim holder As New Threading.Thread(Sub() Call New Threading.Mutex(False, name).WaitOne())
+        holder.Start()
+        holder.Join()
+        Assert.Null(Run(New Bridge, References, "Return ""Hi"""))
+        Dim free As Boolean
+        Dim other As New Threading.Thread(Sub() free = New Threading.Mutex(False, name).WaitOne(0))
+        other.Start()
+        other.Join()
+        Assert.True(free)
+    End Sub
+
+    <Fact>
     Public Sub CompileErrorNamesTheFileAndLineLessTheInjectedLines()
         Dim errstr As String = Run(New Bridge, References, "Return Undeclared")
         Assert.StartsWith(":VB.NET:/macros/Macro.wwb>Module2.vb#3, Col=16, Num=BC30451, Msg='Undeclared' is not declared.", errstr)
