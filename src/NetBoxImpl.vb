@@ -58,7 +58,8 @@ Public Class NetBoxImpl
     ''' </summary>
     Public Overrides Function GetHashCode() As Integer
         If value_ Is Nothing Then
-            Return MyBase.GetHashCode()
+            ' Empty boxes are all equal, so they share one hash code.
+            Return 0
         Else
             Return value_.GetHashCode()
         End If

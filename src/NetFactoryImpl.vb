@@ -964,12 +964,14 @@ Public Class NetFactoryImpl
         Return True
     End Function
 
-    'use caches without locking...we don't care if anything is computed more than once
+    'the cache is shared by every factory, so it is locked while it is read and filled
     Public Shared Function IsScriptable(ByVal assemb As Assembly) As Boolean
         Dim rf As Boolean = False
-        If scriptableassembcache_.TryGetValue(assemb, rf) Then Return rf
-        rf = ScriptableAttributeExists(assemb)
-        scriptableassembcache_.Add(assemb, rf)
+        SyncLock scriptableassembcache_
+            If scriptableassembcache_.TryGetValue(assemb, rf) Then Return rf
+            rf = ScriptableAttributeExists(assemb)
+            scriptableassembcache_.Add(assemb, rf)
+        End SyncLock
         Return rf
     End Function
 

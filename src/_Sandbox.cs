@@ -307,7 +307,8 @@ class _Sandbox
         if (type.IsArray)
             type = type.GetElementType();
 
-        if (IsBuiltin(type))
+        // A closed generic is judged with its type arguments below, not by its definition alone.
+        if (!(type.IsGenericType && !type.IsGenericTypeDefinition) && IsBuiltin(type))
             return true;
 
         // A type already being checked higher up the stack answers true, so recursive generic
@@ -394,8 +395,8 @@ class _Sandbox
     private Dictionary<Assembly, Dictionary<Type, Dictionary<string, bool>>> dynamicblocked_ = new Dictionary<Assembly, Dictionary<Type, Dictionary<string, bool>>>();
 
     /// <summary>
-    /// Names are compared case-insensitively; the blocked-name set is computed once per type and a
-    /// null set means every member is allowed.
+    /// Names are compared case-insensitively; the blocked-name set is computed once per type until
+    /// FlushCaches_, and a null set means every member is allowed.
     /// </summary>
     public bool IsDynamicAllowed_(Type type, string name)
     {
@@ -454,8 +455,8 @@ class _Sandbox
         { return this.istypeallowed_(type); }
 
     /// <summary>
-    /// dynamicblocked_ is not cleared by FlushCaches_, only here, so blocked-name sets survive
-    /// sandbox mode and rule changes.
+    /// dynamicblocked_ is cleared by FlushCaches_ too, so blocked-name sets follow sandbox mode and
+    /// rule changes.
     /// </summary>
     public void RemoveAllReferences()
     {
@@ -492,6 +493,7 @@ class _Sandbox
     public void FlushCaches_()
     {
         this.allowedtypes_.Clear();
+        this.dynamicblocked_.Clear();
 
         if (this.defaultsandboxrules_ != null)
             this.defaultsandboxrules_.FlushCaches();
