@@ -621,13 +621,13 @@ Public Class NetContextImpl
         End If
 
         If s IsNot Nothing AndAlso Not dict.ContainsKey(s) Then
-            Dim ttt As String = Nothing
+            Dim typename As String = Nothing
             ' The low five bits of flags hold the operation.
             If (flags And &H1F) = 12 Then
                 Dim tmpimportdefs As New ImportDefs("", False)
-                ttt = Me.factoryimpl_.AdjustedTypeName(t, Nothing, tmpimportdefs, flags, True, True)
+                typename = Me.factoryimpl_.AdjustedTypeName(t, Nothing, tmpimportdefs, flags, True, True)
             End If
-            dict.Add(s, ttt)
+            dict.Add(s, typename)
         End If
     End Sub
 
@@ -1218,8 +1218,8 @@ Public Class NetContextImpl
     ''' miss, is cached.
     ''' </summary>
     Friend Function FindType(ByVal TypeName As String) As Type
-        Dim importprefixs As Boolean = Not TypeName.StartsWith(";")
-        If Not importprefixs Then
+        Dim useallimports As Boolean = Not TypeName.StartsWith(";")
+        If Not useallimports Then
             TypeName = Mid(TypeName, 2)
         End If
         Dim t As Type = Nothing
@@ -1227,7 +1227,7 @@ Public Class NetContextImpl
             Return t
         End If
 
-        Me.FindTypeNoCache(TypeName, Me.AllImportPrefixs(importprefixs), t)
+        Me.FindTypeNoCache(TypeName, Me.AllImportPrefixs(useallimports), t)
         Me.findtypecache_.Add(TypeName, t)
         Return t
     End Function

@@ -240,11 +240,11 @@ Namespace FendaLin.Basic
       If target_type.IsAssignableFrom(source_type) Then Return True
       ' temporarly handle the special case of checking one interface against another interface
       If Not target_type.IsInterface Or Not source_type.IsInterface Then Return False
-      Dim tlis() As Type = source_type.GetInterfaces
-      Dim slis() As Type = target_type.GetInterfaces
-      For Each tli In slis
+      Dim slis() As Type = source_type.GetInterfaces
+      Dim tlis() As Type = target_type.GetInterfaces
+      For Each tli In tlis
         If tli.IsAssignableFrom(source_type) Then Return True
-        For Each sli In tlis
+        For Each sli In slis
           If tli.IsAssignableFrom(sli) Then Return True
         Next
       Next
@@ -587,7 +587,7 @@ Namespace FendaLin.Basic
               Throw New Exception("Dynamic method call not allowed.")
             End If
 
-            Dim bbb As New _Binder(factoryimpl_, type, typemap_)
+            Dim binder As New _Binder(factoryimpl_, type, typemap_)
             indexedarray = Nothing
             settingarrayelement = False
             ' With a hint, the direct invoke only runs on the step that matches it. For Hint = 2
@@ -600,7 +600,7 @@ Namespace FendaLin.Basic
                 If type.IsValueType AndAlso target IsNot Nothing Then
                   Dim vt As ValueType = target
                   retval = type.InvokeMember( _
-                    MemberName, bindingflags, bbb, _
+                    MemberName, bindingflags, binder, _
                     vt, _
                     values, modifiers, Nothing, Names)
                   ex = Nothing
@@ -611,7 +611,7 @@ Namespace FendaLin.Basic
                   ' against it.
                   target = TryComCast(target, type)
                   retval = type.InvokeMember( _
-                    MemberName, bindingflags, bbb, _
+                    MemberName, bindingflags, binder, _
                     target, _
                     values, modifiers, Nothing, Names)
                   ex = Nothing
@@ -620,14 +620,14 @@ Namespace FendaLin.Basic
               Catch mme As MissingMethodException
                 mmissing = mme
                 settingarrayelement = True
-              Catch tae2 As Runtime.InteropServices.COMException
+              Catch comex As Runtime.InteropServices.COMException
                 ' This COM error code is treated as a missing member, so the search goes on. Any
                 ' other COM error is final.
-                If tae2.ErrorCode = &H80020006 Then
-                  mmissing = tae2
+                If comex.ErrorCode = &H80020006 Then
+                  mmissing = comex
                   settingarrayelement = True
                 Else
-                  ex = tae2
+                  ex = comex
                 End If
               Catch tae As TargetInvocationException
                 ' An inner exception means the member was found and ran, so the inner exception is
@@ -670,17 +670,17 @@ Namespace FendaLin.Basic
                   Try
                     target = TryComCast(target, type)
                     Dim a As Object = type.InvokeMember( _
-                      MemberName, defflags, bbb, _
+                      MemberName, defflags, binder, _
                       target, _
                       Nothing, Nothing, Nothing, Nothing)
 
                     Try
                       indexedarray = TryCast(a, Array)
                       If indexedarray Is Nothing Then
-                        Dim _type As Type = a.GetType
-                        Dim _bbb As New _Binder(factoryimpl_, _type, typemap_)
-                        retval = _type.InvokeMember( _
-                          "", bindingflags, _bbb, _
+                        Dim defaulttype As Type = a.GetType
+                        Dim defaultbinder As New _Binder(factoryimpl_, defaulttype, typemap_)
+                        retval = defaulttype.InvokeMember( _
+                          "", bindingflags, defaultbinder, _
                           a, _
                           values, modifiers, Nothing, Names)
                         ex = Nothing
@@ -701,10 +701,10 @@ Namespace FendaLin.Basic
                     ex = mme
                     mmissing = mme
                     settingarrayelement = True
-                  Catch tae2 As Runtime.InteropServices.COMException
-                    If tae2.ErrorCode = &H80020006 Then
-                      ex = tae2
-                      mmissing = tae2
+                  Catch comex As Runtime.InteropServices.COMException
+                    If comex.ErrorCode = &H80020006 Then
+                      ex = comex
+                      mmissing = comex
                       settingarrayelement = True
                     Else
                       ex = mmissing
@@ -811,20 +811,20 @@ Namespace FendaLin.Basic
                 ' to this fallback.
                 Hint = Integer.MaxValue
                 settingarrayelement = False
-                Dim vaccount As Integer = If(values Is Nothing, 0, values.Length)
+                Dim valuecount As Integer = If(values Is Nothing, 0, values.Length)
                 ' eval(0) is the receiver, and missing trailing arguments take the parameter
                 ' defaults. For a three-parameter method given one value, eval is {target,
                 ' values(0), default of the third parameter}.
                 Dim eval(em.GetParameters.Length - 1) As Object
                 eval(0) = targ
                 For i As Integer = 1 To UBound(eval)
-                  eval(i) = If(i <= vaccount, values(i - 1), em.GetParameters()(i).DefaultValue)
+                  eval(i) = If(i <= valuecount, values(i - 1), em.GetParameters()(i).DefaultValue)
                 Next
                 Dim bflags As BindingFlags = BindingFlags.IgnoreCase Or BindingFlags.Static Or BindingFlags.[Public] Or BindingFlags.InvokeMethod Or BindingFlags.GetField Or BindingFlags.GetProperty
                 Dim btype As Type = em.GetParameters()(0).ParameterType
-                Dim bbb As New _Binder(factoryimpl_, btype, typemap_)
+                Dim binder As New _Binder(factoryimpl_, btype, typemap_)
                 Try
-                  retval = em.Invoke(Nothing, bflags, bbb, eval, Nothing)
+                  retval = em.Invoke(Nothing, bflags, binder, eval, Nothing)
                   ex = Nothing
                 Catch missing As System.MissingMethodException
                   settingarrayelement = True
@@ -832,7 +832,7 @@ Namespace FendaLin.Basic
                   ex = e
                 End Try
                 ' ByRef changes made by the extension method are copied back into values.
-                For i As Integer = 1 To vaccount
+                For i As Integer = 1 To valuecount
                   values(i - 1) = eval(i)
                 Next
               End If
@@ -933,16 +933,16 @@ Namespace FendaLin.Basic
       LateBound = False
       Dim nmi As NetMemberImpl = Nothing
       Dim bindingflags As BindingFlags = CalcBindingFlags(MemberName, InvokeKind)
-      Dim instantiating As Boolean = False
+      Dim forcemethod As Boolean = False
       ' Kinds &H5000 to &H7000 skip the lookup that tries properties and fields first.
       Select Case (InvokeKind And &H7000)
         Case &H5000, &H6000, &H7000
-          instantiating = True
+          forcemethod = True
       End Select
 
       ' If no arguments are provided, try to find a field or
       ' property before trying a member.
-      If Not instantiating AndAlso _
+      If Not forcemethod AndAlso _
          (bindingflags And (BindingFlags.SetProperty Or BindingFlags.GetProperty)) <> 0 AndAlso _
          typeimpls Is Nothing _
       Then
@@ -1278,8 +1278,8 @@ nextstep:
       Dim key As New _DelegateTarget(type_, ComDelegate)
       Dim dw As _DelegateWrapper = Nothing
       If Not dic.TryGetValue(key, dw) Then
-        Dim nbi As Object = NetBoxImpl.Value(EventBoxImpl)
-        dw = New _DelegateWrapper(factoryimpl_, key, nbi)
+        Dim netEvent As Object = NetBoxImpl.Value(EventBoxImpl)
+        dw = New _DelegateWrapper(factoryimpl_, key, netEvent)
         dic.Add(key, dw)
       End If
       Return factoryimpl_.CreateBoxImpl(dw)

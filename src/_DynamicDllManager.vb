@@ -92,11 +92,11 @@ Friend Module _DynamicDllManager
             Dim AuxSource As String = ReadFendaLinBasicAuxSource(DllName)
 
             Dim AuxImports As String = GetTemplate(AuxSource, "Imports")
-            Dim AuxOptions As String = GetTemplate(AuxSource, "Extensions")
+            Dim AuxExtensions As String = GetTemplate(AuxSource, "Extensions")
             Dim AuxFileNameLookup As String = GetTemplate(AuxSource, "FileNameLookup")
 
             Dim References As List(Of String) = New List(Of String)
-            Dim strOptimized As String = ""
+            Dim strExtensions As String = ""
             Dim strFileNameLookup As String = ""
             Dim strImports As String = ""
             ' Each CRLF line is one entry. Without "|" it is an Imports line copied as is. With
@@ -128,7 +128,7 @@ Friend Module _DynamicDllManager
                             Dim type As String = Split(b(2), " ", 2)(0)
                             If String.IsNullOrEmpty(type) Then type = "Object"
                             dictMembers.Add(inject, type)
-                            strOptimized = strOptimized + ReplaceSymbols(AuxOptions, inject, type)
+                            strExtensions = strExtensions + ReplaceSymbols(AuxExtensions, inject, type)
                         End If
 
                     End If
@@ -148,7 +148,7 @@ Friend Module _DynamicDllManager
 
             AuxSource = Replace(AuxSource, "[InjectCount]", CStr(InjectedLines))
             AuxSource = ReplaceTemplate(AuxSource, "Imports", AuxImports)
-            AuxSource = ReplaceTemplate(AuxSource, "Extensions", strOptimized)
+            AuxSource = ReplaceTemplate(AuxSource, "Extensions", strExtensions)
             AuxSource = ReplaceTemplate(AuxSource, "FileNameLookup", strFileNameLookup)
             Sources(UBound(Sources)) = AuxSource
 
