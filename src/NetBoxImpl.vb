@@ -575,8 +575,7 @@ Public Class NetBoxImpl
     End Function
 
     Public Sub ReleaseNetDelegates()
-        Dim dict As Dictionary(Of _DelegateTarget, _DelegateWrapper) = Nothing
-        dict = CType(value_, Dictionary(Of _DelegateTarget, _DelegateWrapper))
+        Dim dict As Dictionary(Of _DelegateTarget, _DelegateWrapper) = CType(value_, Dictionary(Of _DelegateTarget, _DelegateWrapper))
         ' The box lets go of the dictionary before any Disconnect runs, so it holds no dictionary
         ' even if a Disconnect throws part way through.
         value_ = Nothing ' Release this dictionary.

@@ -173,7 +173,6 @@ Public Class NetContextImpl
     ''' order.
     ''' </summary>
     Friend Function GetExtensionMethod(ByVal type As Type, ByVal importprefixs As List(Of String), ByVal name As String, ByVal pts As Type(), ByVal InvokeKind As Short) As Reflection.MethodInfo
-        Dim list As New List(Of Reflection.MethodInfo)
         For i As Integer = 0 To 1
             For Each entry As Reference In Me.references_(i)
                 Dim assemb As Reflection.Assembly = entry.assemb
@@ -194,7 +193,6 @@ Public Class NetContextImpl
 
                                 Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.IgnoreCase Or Reflection.BindingFlags.Static Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.InvokeMethod Or Reflection.BindingFlags.OptionalParamBinding
                                 Dim declaringtype As Type = mi.DeclaringType
-                                Dim binderimpl As New _Binder(factoryimpl_, declaringtype, Nothing)
 
                                 Dim minfo As Reflection.MemberInfo = Me.factoryimpl_.FindMember_(declaringtype, Nothing, flags, name, types, InvokeKind, True)
                                 ' A generic method closed by GetExtensionMethod(mi, type) is
@@ -384,7 +382,7 @@ Public Class NetContextImpl
     ''' first, then each parent's, then the defaults.
     ''' </summary>
     Private Function AllImportDefs(ByVal AddDefault As Boolean) As ImportDefs
-        Dim index As Integer = CInt(IIf(AddDefault, 1, 0))
+        Dim index As Integer = If(AddDefault, 1, 0)
         If Me.allimportdefscache_(index) Is Nothing Then
             Me.allimportdefscache_(index) = New ImportDefs("", False)
             Me.BuildImportDefs(Me.allimportdefscache_(index))
@@ -1487,12 +1485,10 @@ Public Class NetContextImpl
                 End If
 
             Case Reflection.MemberTypes.Property
-                Dim p As Reflection.PropertyInfo = DirectCast(m, Reflection.PropertyInfo)
                 Return m.Name & " B"
 
             Case Reflection.MemberTypes.Field
-                Dim f As Reflection.FieldInfo = DirectCast(m, Reflection.FieldInfo)
-                Return m.Name & CStr(IIf(t.IsEnum, " E", " B"))
+                Return m.Name & If(t.IsEnum, " E", " B")
 
             Case Reflection.MemberTypes.Event
                 Return m.Name & " D"
@@ -2253,8 +2249,7 @@ Public Class NetContextImpl
             End If
 
             importdefs = New ImportDefs(lines(1), False)
-            Dim t As Type = Nothing
-            t = Me.FindMember(lines(0), importdefs.Imps)
+            Dim t As Type = Me.FindMember(lines(0), importdefs.Imps)
             If t Is Nothing OrElse t Is GetType(_AmbiguousType) Then
                 Return ""
             End If

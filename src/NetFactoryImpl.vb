@@ -98,7 +98,7 @@ Public Class NetFactoryImpl
                         End If
                     End If
                     ' Flag bit &H8000000 prefixes the aliased name with "@".
-                    rf = CStr(IIf((flags And &H8000000) = 0, "", "@") & importdefs.UseAlias(callbackimpl_.callback_, tn))
+                    rf = If((flags And &H8000000) = 0, "", "@") & importdefs.UseAlias(callbackimpl_.callback_, tn)
                 End If
             Else
                 ' Generic full names look like "Ns.List`1[[...]]". j is the position of the
@@ -252,7 +252,7 @@ Public Class NetFactoryImpl
             ' Anything else falls through to the typemap constructor.
             If eimpl IsNot Nothing AndAlso (eimpl.VT And &H9000000) = 0 Then
                 vt = eimpl.VT Or (t.GetArrayRank << 28)
-                Return New NetTypeImpl(Me, t, vt, CStr(Nothing))
+                Return New NetTypeImpl(Me, t, vt, Nothing)
             End If
         End If
         Return New NetTypeImpl(Me, t, typemap, LookupName(t, typemap))
@@ -312,8 +312,8 @@ Public Class NetFactoryImpl
         Dim eimpl As NetTypeImpl = GetNetTypeImpl(t.GetElementType)
         ' This is the only path where GetArrayRank is tested against 7. Ranks above 7 are rejected
         ' by the throw above.
-        Dim vt As Integer = eimpl.VT Or CInt(IIf(t.GetArrayRank() <= 7, t.GetArrayRank() << 28, 0))
-        Return New NetTypeImpl(Me, t, vt, CStr(Nothing))
+        Dim vt As Integer = eimpl.VT Or If(t.GetArrayRank() <= 7, t.GetArrayRank() << 28, 0)
+        Return New NetTypeImpl(Me, t, vt, Nothing)
     End Function
 
     Friend Function GetProxyType(ByVal realname As String, ByVal lookup As Boolean, ByRef proxyindex As Integer) As Type
@@ -692,7 +692,7 @@ Public Class NetFactoryImpl
     Public Function CreateAliasNetType(ByVal name As String, ByVal vbalias As String, ByVal vt As Integer) As NetTypeImpl
         ' The name is looked up only in the assembly of Object and then in the assembly of
         ' IDynamicMetaObjectProvider.
-        Dim t As Type = (New Object).GetType.Assembly.GetType(name)
+        Dim t As Type = GetType(Object).Assembly.GetType(name)
         If t Is Nothing Then t = GetType(IDynamicMetaObjectProvider).Assembly.GetType(name)
         If t Is Nothing Then Return Nothing
         Dim v As Type = Nothing

@@ -329,7 +329,7 @@ Namespace FendaLin.Basic
         Dim types() As Type = type_.GetGenericArguments()
         For i As Integer = 0 To UBound(types)
           Dim t As Type = types(i)
-          If CType(If(t.IsArray, t.GetElementType, t), Type).BaseType Is GetType(_TypeProxy) Then
+          If If(t.IsArray, t.GetElementType, t).BaseType Is GetType(_TypeProxy) Then
             ' The proxy index is the digit after the proxy type's first ten characters, and it
             ' indexes typemap_; an array proxy keeps its brackets ("_TypeProxy0[]").
             Dim index As Integer = CInt(t.Name.Substring(10, 1))
@@ -1238,8 +1238,7 @@ nextstep:
     ''' </summary>
     Public Sub RedimArray(ByVal boximpl As NetBoxImpl, ByRef Lengths() As Integer)
       Dim value As Object = NetBoxImpl.Value(boximpl)
-      Dim carr As Array = Nothing
-      carr = System.Array.CreateInstance(deproxiedtype_, Lengths)
+      Dim carr As Array = System.Array.CreateInstance(deproxiedtype_, Lengths)
       If value IsNot Nothing Then
         Dim oarr As Array = DirectCast(value, Array)
         Dim copylen As Integer = carr.Length
@@ -1374,7 +1373,7 @@ nextstep:
       If [invoke].ReturnType Is GetType(Void) Then
         If vts(0) <> 0 Then Return False
       Else
-        Dim retype As Type = CType(typeimpls(0), NetTypeImpl).MapType(vts(0), typemap_)
+        Dim retype As Type = typeimpls(0).MapType(vts(0), typemap_)
         If Not NetTypeImpl.IsAssignableFrom([invoke].ReturnType, retype) Then Return False
       End If
       pis = [invoke].GetParameters()
@@ -1383,7 +1382,7 @@ nextstep:
       End If
 
       For i As Integer = 1 To UBound(vts)
-        Dim t As Type = CType(typeimpls(i), NetTypeImpl).MapType(vts(i), typemap_)
+        Dim t As Type = typeimpls(i).MapType(vts(i), typemap_)
         If Not NetTypeImpl.IsAssignableFrom(t, pis(i - 1).ParameterType) Then Return False
       Next
       Return True
@@ -1417,12 +1416,11 @@ nextstep:
     End Function
 
     Public Function IsConvertableFrom(ByVal typeimpl As NetTypeImpl) As Boolean
-      Dim nti As NetTypeImpl = typeimpl
       Dim result As Boolean = False
       'First time this is used for this Type...we do some reflection to cache the information for future use
-      If Not isconvertablefromdict_.TryGetValue(nti.type_, result) Then
-        result = IsConvertableFrom(type_, nti.type_)
-        isconvertablefromdict_(nti.type_) = result
+      If Not isconvertablefromdict_.TryGetValue(typeimpl.type_, result) Then
+        result = IsConvertableFrom(type_, typeimpl.type_)
+        isconvertablefromdict_(typeimpl.type_) = result
       End If
       Return result
     End Function
