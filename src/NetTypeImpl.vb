@@ -1432,11 +1432,11 @@ nextstep:
     Public Function ValidateMonadicOp(ByVal Opnum As Integer) As NetMemberImpl
       Dim opname As String = Nothing
       Select Case Opnum
-        Case 40
+        Case NetMonadicOp.Pos
           opname = "op_UnaryPlus"
-        Case 37
+        Case NetMonadicOp.Neg
           opname = "op_UnaryNegation"
-        Case 38
+        Case NetMonadicOp.Not
           opname = "op_OnesComplement"
         Case Else
           Return Nothing
@@ -1469,45 +1469,45 @@ nextstep:
     Public Function ValidateDyadicOp(ByVal Opnum As Integer, ByVal typeimpl As NetTypeImpl, ByVal VT As Integer) As NetMemberImpl
       Dim opname As String = Nothing
       Select Case Opnum
-        Case 0
+        Case NetDyadicOp.Pow
           opname = "op_Exponent"
-        Case 1
+        Case NetDyadicOp.Mul
           opname = "op_Multiply"
-        Case 2
+        Case NetDyadicOp.Div
           opname = "op_Division"
-        Case 3
+        Case NetDyadicOp.IDv
           opname = "op_IntegerDivision"
-        Case 4
+        Case NetDyadicOp.Mod
           opname = "op_Modulus"
-        Case 5
+        Case NetDyadicOp.Add
           opname = "op_Addition"
-        Case 6
+        Case NetDyadicOp.Sub
           opname = "op_Subtraction"
-        Case 7
+        Case NetDyadicOp.Shl
           opname = "op_LeftShift"
-        Case 8
+        Case NetDyadicOp.Shr
           opname = "op_RightShift"
-        Case 9
+        Case NetDyadicOp.Lt
           opname = "op_LessThan"
-        Case 10
+        Case NetDyadicOp.Le
           opname = "op_LessThanOrEqual"
-        Case 11
+        Case NetDyadicOp.Gt
           opname = "op_GreaterThan"
-        Case 12
+        Case NetDyadicOp.Ge
           opname = "op_GreaterThanOrEqual"
-        Case 13
+        Case NetDyadicOp.Eq
           opname = "op_Equality"
-        Case 14
+        Case NetDyadicOp.Ne
           opname = "op_Inequality"
-        Case 15
+        Case NetDyadicOp.And
           opname = "op_BitwiseAnd"
-        Case 17
+        Case NetDyadicOp.Or
           opname = "op_BitwiseOr"
-        Case 19
+        Case NetDyadicOp.Xor
           opname = "op_ExclusiveOr"
-        Case 20
+        Case NetDyadicOp.Cat
           opname = "op_Concatenate"
-        Case 23
+        Case NetDyadicOp.Like
           opname = "op_Like"
         Case Else
           Return Nothing
