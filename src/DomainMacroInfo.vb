@@ -230,12 +230,12 @@ Namespace FendaLin.Basic
       If (ComDelegate = IntPtr.Zero OrElse callback_ Is Nothing) Then
         return Nothing
       End If
-      Dim NLargs() as INetBox = NetBox.Wraps(Args)
-      Dim NLret as INetBox = callback_.ComDelegateInvoke(ComDelegate, NLargs)
+      Dim boxes() as INetBox = NetBox.Wraps(Args)
+      Dim ret as INetBox = callback_.ComDelegateInvoke(ComDelegate, boxes)
       ' Args is ByRef because the callee may replace the boxes. The wrapped array is converted
       ' back so that those changes reach the caller.
-      Args = NetBox.Impls(NLargs)
-      return NetBox.Impl(NLret)
+      Args = NetBox.Impls(boxes)
+      return NetBox.Impl(ret)
     End Function
 
     Public Function FindNetTypeImpl(ByVal LookupName as String) as NetTypeImpl

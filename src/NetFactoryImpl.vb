@@ -981,18 +981,18 @@ Public Class NetFactoryImpl
 
     Private Shared scriptableguid_ As New Guid("542F6A10-6097-445A-B09E-A248863C2873")
     Public Shared Function ScriptableAttributeExists(ByVal cap As System.Reflection.ICustomAttributeProvider) As Boolean
-        Dim l() As System.Object = cap.GetCustomAttributes(False)    'Rather than look for a particular attribute class (lots of dependencies), just search for a string
-        If l IsNot Nothing AndAlso l.Length > 0 Then
-            For Each a As Object In l
-                Dim a1 As Attribute = TryCast(a, Attribute)
-                If a1 Is Nothing Then Continue For
+        Dim attributes() As System.Object = cap.GetCustomAttributes(False)    'Rather than look for a particular attribute class (lots of dependencies), just search for a string
+        If attributes IsNot Nothing AndAlso attributes.Length > 0 Then
+            For Each a As Object In attributes
+                Dim attr As Attribute = TryCast(a, Attribute)
+                If attr Is Nothing Then Continue For
                 ' The default Attribute.TypeId returns the attribute's Type, not a Guid. So only
                 ' an attribute that overrides TypeId to return scriptableguid_ counts as the
                 ' opt-in marker, whatever its class name.
-                Dim o As System.Object = a1.TypeId
-                If o Is Nothing Then Continue For
-                If Not TypeOf o Is Guid Then Continue For
-                If DirectCast(o, Guid) <> scriptableguid_ Then Continue For
+                Dim typeid As System.Object = attr.TypeId
+                If typeid Is Nothing Then Continue For
+                If Not TypeOf typeid Is Guid Then Continue For
+                If DirectCast(typeid, Guid) <> scriptableguid_ Then Continue For
                 Return True
             Next
         End If

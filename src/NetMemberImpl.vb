@@ -243,7 +243,7 @@ Public Class NetMemberImpl
 
                 obj = NetTypeImpl.TryComCast(obj, memberinfo1_.DeclaringType)
 
-                Dim t As ValueType = TryCast(obj, ValueType)
+                Dim boxed As ValueType = TryCast(obj, ValueType)
 
                 Select Case memberinfo1_.MemberType
 
@@ -251,24 +251,24 @@ Public Class NetMemberImpl
                         Dim mi As MethodInfo = DirectCast(memberinfo1_, MethodInfo)
                         ' Calling through the ValueType reference keeps changes on the same boxed
                         ' instance held in obj.
-                        If t Is Nothing Then
+                        If boxed Is Nothing Then
                             obj = mi.Invoke(obj, Nothing)
                         Else
-                            obj = mi.Invoke(t, Nothing)
+                            obj = mi.Invoke(boxed, Nothing)
                         End If
                     Case MemberTypes.Property
                         Dim mi As MethodInfo = DirectCast(memberinfo1_, PropertyInfo).GetGetMethod()
-                        If t Is Nothing Then
+                        If boxed Is Nothing Then
                             obj = mi.Invoke(obj, Nothing)
                         Else
-                            obj = mi.Invoke(t, Nothing)
+                            obj = mi.Invoke(boxed, Nothing)
                         End If
                     Case MemberTypes.Field
                         Dim fi As FieldInfo = DirectCast(memberinfo1_, FieldInfo)
-                        If t Is Nothing Then
+                        If boxed Is Nothing Then
                             obj = fi.GetValue(obj)
                         Else
-                            obj = fi.GetValue(t)
+                            obj = fi.GetValue(boxed)
                         End If
                 End Select
 
@@ -381,11 +381,11 @@ Public Class NetMemberImpl
                     If ci IsNot Nothing Then
                         result = ci.Invoke(BindingFlags.Default, binder, Values, Nothing)
                     Else
-                        Dim t As ValueType = TryCast(obj, ValueType)
-                        If t Is Nothing Then
+                        Dim boxed As ValueType = TryCast(obj, ValueType)
+                        If boxed Is Nothing Then
                             result = mi.Invoke(obj, BindingFlags.Default, binder, Values, Nothing)
                         Else
-                            result = mi.Invoke(t, BindingFlags.Default, binder, Values, Nothing)
+                            result = mi.Invoke(boxed, BindingFlags.Default, binder, Values, Nothing)
                             ' A setter on a struct changes the box, so the changed value is
                             ' written back to the script's box.
                             boximpl.SetValue(obj)
@@ -433,13 +433,13 @@ Public Class NetMemberImpl
 
                     If (setting) Then
 
-                        Dim t As ValueType = TryCast(obj, ValueType)
+                        Dim boxed As ValueType = TryCast(obj, ValueType)
 
-                        If (t Is Nothing) Then
+                        If (boxed Is Nothing) Then
 
                             fi.SetValue(obj, Values(0), BindingFlags.Default, binder, Nothing)
                         Else
-                            fi.SetValue(t, Values(0), BindingFlags.Default, binder, Nothing)
+                            fi.SetValue(boxed, Values(0), BindingFlags.Default, binder, Nothing)
                             boximpl.SetValue(obj)
                         End If
 

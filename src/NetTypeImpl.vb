@@ -598,14 +598,14 @@ Namespace FendaLin.Basic
             Else
               Try
                 If type.IsValueType AndAlso target IsNot Nothing Then
-                  Dim vt As ValueType = target
+                  Dim boxed As ValueType = target
                   retval = type.InvokeMember( _
                     MemberName, bindingflags, binder, _
-                    vt, _
+                    boxed, _
                     values, modifiers, Nothing, Names)
                   ex = Nothing
                   mmissing = Nothing
-                  target = vt
+                  target = boxed
                 Else
                   ' COM objects are wrapped as the type being searched so that reflection can bind
                   ' against it.
@@ -669,19 +669,19 @@ Namespace FendaLin.Basic
                   Dim defflags As BindingFlags = BindingFlags.IgnoreCase Or BindingFlags.Instance Or BindingFlags.[Public] Or BindingFlags.FlattenHierarchy Or BindingFlags.InvokeMethod Or BindingFlags.GetField Or BindingFlags.GetProperty Or BindingFlags.OptionalParamBinding
                   Try
                     target = TryComCast(target, type)
-                    Dim a As Object = type.InvokeMember( _
+                    Dim defaultvalue As Object = type.InvokeMember( _
                       MemberName, defflags, binder, _
                       target, _
                       Nothing, Nothing, Nothing, Nothing)
 
                     Try
-                      indexedarray = TryCast(a, Array)
+                      indexedarray = TryCast(defaultvalue, Array)
                       If indexedarray Is Nothing Then
-                        Dim defaulttype As Type = a.GetType
+                        Dim defaulttype As Type = defaultvalue.GetType
                         Dim defaultbinder As New _Binder(factoryimpl_, defaulttype, typemap_)
                         retval = defaulttype.InvokeMember( _
                           "", bindingflags, defaultbinder, _
-                          a, _
+                          defaultvalue, _
                           values, modifiers, Nothing, Names)
                         ex = Nothing
                         mmissing = Nothing
@@ -800,10 +800,9 @@ Namespace FendaLin.Basic
                   types(i) = If(values(i) Is Nothing, GetType([Object]), values(i).GetType)
                 Next
               End If
-              Dim targ As Object = target
-              If type Is GetType(System.Array) AndAlso targ IsNot Nothing Then
+              If type Is GetType(System.Array) AndAlso target IsNot Nothing Then
                 ' Cast extension method call to typeof(array) to the actual container.
-                type = targ.GetType()
+                type = target.GetType()
               End If
               Dim em As MethodInfo = contextimpl.GetExtensionMethod(type, MemberName, types, 0)
               If em IsNot Nothing Then
@@ -812,19 +811,19 @@ Namespace FendaLin.Basic
                 Hint = Integer.MaxValue
                 settingarrayelement = False
                 Dim valuecount As Integer = If(values Is Nothing, 0, values.Length)
-                ' eval(0) is the receiver, and missing trailing arguments take the parameter
-                ' defaults. For a three-parameter method given one value, eval is {target,
-                ' values(0), default of the third parameter}.
-                Dim eval(em.GetParameters.Length - 1) As Object
-                eval(0) = targ
-                For i As Integer = 1 To UBound(eval)
-                  eval(i) = If(i <= valuecount, values(i - 1), em.GetParameters()(i).DefaultValue)
+                ' extensionargs(0) is the receiver, and missing trailing arguments take the
+                ' parameter defaults. For a three-parameter method given one value, extensionargs
+                ' is {target, values(0), default of the third parameter}.
+                Dim extensionargs(em.GetParameters.Length - 1) As Object
+                extensionargs(0) = target
+                For i As Integer = 1 To UBound(extensionargs)
+                  extensionargs(i) = If(i <= valuecount, values(i - 1), em.GetParameters()(i).DefaultValue)
                 Next
                 Dim bflags As BindingFlags = BindingFlags.IgnoreCase Or BindingFlags.Static Or BindingFlags.[Public] Or BindingFlags.InvokeMethod Or BindingFlags.GetField Or BindingFlags.GetProperty
                 Dim btype As Type = em.GetParameters()(0).ParameterType
                 Dim binder As New _Binder(factoryimpl_, btype, typemap_)
                 Try
-                  retval = em.Invoke(Nothing, bflags, binder, eval, Nothing)
+                  retval = em.Invoke(Nothing, bflags, binder, extensionargs, Nothing)
                   ex = Nothing
                 Catch missing As System.MissingMethodException
                   settingarrayelement = True
@@ -833,7 +832,7 @@ Namespace FendaLin.Basic
                 End Try
                 ' ByRef changes made by the extension method are copied back into values.
                 For i As Integer = 1 To valuecount
-                  values(i - 1) = eval(i)
+                  values(i - 1) = extensionargs(i)
                 Next
               End If
             End If

@@ -103,29 +103,29 @@ Friend Module _DynamicDllManager
             ' two fields it is an assembly path plus an optional "{}" alias. With three fields it
             ' is an injected member name and its type.
             Dim lines() As String = Split(DllName.References(), vbCrLf)
-            For Each z As String In lines
-                If Not String.IsNullOrEmpty(z) Then
-                    Dim b() As String = Split(z, "|")
-                    If UBound(b) = 0 Then
-                        strImports = strImports + z + vbCrLf
-                    ElseIf UBound(b) = 1 Then
-                        References.Add(b(0))
-                        If Left(b(1), 2) = "{}" Then
-                            Dim parts() As String = Split(b(0), "\")
+            For Each line As String In lines
+                If Not String.IsNullOrEmpty(line) Then
+                    Dim fields() As String = Split(line, "|")
+                    If UBound(fields) = 0 Then
+                        strImports = strImports + line + vbCrLf
+                    ElseIf UBound(fields) = 1 Then
+                        References.Add(fields(0))
+                        If Left(fields(1), 2) = "{}" Then
+                            Dim parts() As String = Split(fields(0), "\")
                             Dim classname As String = parts(UBound(parts))
                             ' Drops a four-character extension. For example, "C:\x\Foo.dll" with
                             ' "{}Bar" yields "Imports Bar = Foo".
                             classname = Left(classname, Len(classname) - 4)
-                            AuxImports = AuxImports + "Imports " + Mid(b(1), 3) + " = " + classname + vbCrLf
+                            AuxImports = AuxImports + "Imports " + Mid(fields(1), 3) + " = " + classname + vbCrLf
                         End If
 
-                    ElseIf UBound(b) = 2 Then
-                        Dim inject As String = b(1)
+                    ElseIf UBound(fields) = 2 Then
+                        Dim inject As String = fields(1)
                         ' Names compare case-insensitively, and the first declaration of a name
                         ' wins.
                         If Not dictMembers.ContainsKey(inject) Then
                             ' Only the first word is the type. An empty type becomes Object.
-                            Dim type As String = Split(b(2), " ", 2)(0)
+                            Dim type As String = Split(fields(2), " ", 2)(0)
                             If String.IsNullOrEmpty(type) Then type = "Object"
                             dictMembers.Add(inject, type)
                             strExtensions = strExtensions + ReplaceSymbols(AuxExtensions, inject, type)
