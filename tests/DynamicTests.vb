@@ -4,7 +4,7 @@ Imports Xunit
 
 Public Class DynamicTests
     ''' <summary>
-    ''' The job: a record "Name Age" built by CreateDynamic, read and written by name through its
+    ''' A record "Name Age" built by CreateDynamic, read and written by name through its
     ''' box, an absent field read as Nothing; an array of three values read by index and length.
     ''' </summary>
     <Fact>
