@@ -138,11 +138,11 @@ Namespace FendaLin.Basic
       Return memberinfo
     End Function
 
-    ' Return a type after de-proxying the type, replacing $TypeProxy types
+    ' Return a type after de-proxying the type, replacing _TypeProxy types
     ' by types referenced in the typemap.
     Friend Shared Function Deproxy(ByVal type As Type, ByVal typemap() As Integer) As Type
       If typemap IsNot Nothing AndAlso type IsNot GetType([Object]) Then
-        ' $TypeProxy entries map to the Object type
+        ' _TypeProxy entries map to the Object type
         If type.BaseType Is GetType(_TypeProxy) Then
           Return GetType([Object])
         ElseIf type.IsArray Then

@@ -247,10 +247,10 @@ Namespace FendaLin.Basic
                 ' Handle the delegate conversion.
 
             ElseIf NetType.IsDelegate(targettype) Then
-                Dim methud As IntPtr = Runtime.InteropServices.Marshal.GetIUnknownForObject(value)
-                Dim obj = factory_.CreateNetDelegate(methud, targettype)
+                Dim iunknown As IntPtr = Runtime.InteropServices.Marshal.GetIUnknownForObject(value)
+                Dim obj = factory_.CreateNetDelegate(iunknown, targettype)
                 ' Release balances the reference taken by GetIUnknownForObject.
-                Runtime.InteropServices.Marshal.Release(methud)
+                Runtime.InteropServices.Marshal.Release(iunknown)
                 If obj IsNot Nothing Then
                     Dim d = TryCast(obj.GetValueRaw(), _DelegateWrapper)
                     ' If the factory yields no _DelegateWrapper, the original value is passed on

@@ -230,20 +230,20 @@ Friend Class _Binder
             For i As Integer = 0 To UBound(match)
                 ' A candidate with fewer parameters than types is passed over.
                 If match(i).GetParameters.Length < types.Length Then Continue For
-                Dim types_types() As Type = Nothing
-                ReDim types_types(UBound(types))
+                Dim coerced() As Type = Nothing
+                ReDim coerced(UBound(types))
                 Dim newtypes As Boolean = False
                 For j As Integer = 0 To UBound(types)
                     Dim mtype As Type = match(i).GetParameters(j).ParameterType
                     If types(j) Is GetType(_Delegate) AndAlso NetType.IsDelegate(mtype) Then
                         newtypes = True
-                        types_types(j) = mtype
+                        coerced(j) = mtype
                     Else
-                        types_types(j) = types(j)
+                        coerced(j) = types(j)
                     End If
                 Next
                 If newtypes Then
-                    mb = binder_.SelectMethod(bindingAttr, {match(i)}, types_types, modifiers)
+                    mb = binder_.SelectMethod(bindingAttr, {match(i)}, coerced, modifiers)
                     If mb IsNot Nothing Then
                         Return mb
                     End If

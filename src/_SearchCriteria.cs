@@ -525,14 +525,14 @@ internal class _SearchCriteria
         TypeCode argTypeCode = Type.GetTypeCode(argtype);
 
         int score = 0;
-        bool prmuunsigned_ = IsUnsigned(prmTypeCode);
+        bool prmunsigned = IsUnsigned(prmTypeCode);
 
         // Unsigned targets use the unsigned tables, so Byte to UInt32 is two steps through UInt16.
-        score = PromoteScore(prmuunsigned_ ? upromote_ : promote_, argTypeCode, prmTypeCode);
+        score = PromoteScore(prmunsigned ? upromote_ : promote_, argTypeCode, prmTypeCode);
         if (score < 0)
             return score - 10000;
 
-        score = PromoteScore(prmuunsigned_ ? udemote_ : demote_, argTypeCode, prmTypeCode);
+        score = PromoteScore(prmunsigned ? udemote_ : demote_, argTypeCode, prmTypeCode);
         if (score < 0)
             return score - 100000;
 
